@@ -1,7 +1,7 @@
 -- SampleData.sql: sample data that the start command loads into the SQL Server stand-in after 003_WebSuite/src/Setting/BQDatabase.sql.
 INSERT INTO Employee (EmployeeID, EmpFName, EmpLName, EmpEmail, EmpTitle, EmpBillRate, EmpCostRate, Status, BQUser, IsSub, AutoApproveExpense, HasLinkedFiles) VALUES ('EMP1', 'Jane', 'Smith', 'jane.smith@example.com', 'Consultant', 120.00, 60.00, 'Active', 0, 0, 0, 0);
 INSERT INTO Employee (EmployeeID, EmpFName, EmpLName, EmpEmail, EmpTitle, EmpBillRate, EmpCostRate, Status, BQUser, IsSub, AutoApproveExpense, HasLinkedFiles) VALUES ('EMP2', 'John', 'Doe', 'john.doe@example.com', 'Manager', 150.00, 80.00, 'Active', -1, 0, 0, 0);
-INSERT INTO WebUsers (EmployeeID, Misc1) VALUES ('EMP1', 'WS');
+INSERT INTO WebUsers (EmployeeID, Misc1, Password) VALUES ('EMP1', 'WS', 'FwXtjO6XqFw=');
 INSERT INTO Project (ProjectID, ProjectName, ClientID, ProjectStreet, ProjectZip, ProjectStatus, EmployeeID, Use_EmpfromBudgetOnly, TEMemoRequired, AutoApproveEL, HasLinkedFiles, LastUpdated) VALUES ('P100', 'Website Redesign', 'ACME', '1 Main Street', '10001', 'Active', 'EMP2', 0, 0, 0, 0, '2026-01-05 09:00:00');
 INSERT INTO Project (ProjectID, ProjectName, ClientID, ProjectStreet, ProjectZip, ProjectStatus, EmployeeID, Use_EmpfromBudgetOnly, TEMemoRequired, AutoApproveEL, HasLinkedFiles, LastUpdated) VALUES ('P200', 'Mobile App', 'ACME', '1 Main Street', '10001', 'Active', 'EMP2', 0, 0, 0, 0, '2026-02-10 14:30:00');
 INSERT INTO Project (ProjectID, ProjectName, ClientID, ProjectStreet, ProjectZip, ProjectStatus, EmployeeID, Use_EmpfromBudgetOnly, TEMemoRequired, AutoApproveEL, HasLinkedFiles, LastUpdated) VALUES ('P300', 'Annual Audit', 'GLOBEX', '200 Oak Avenue', '60601', 'Active', 'EMP1', 0, 0, 0, 0, '2026-03-01 08:15:00');

@@ -12,12 +12,14 @@ CREATE TABLE Employee (
     BQUser smallint NULL,
     IsSub smallint NULL,
     AutoApproveExpense smallint NULL,
-    HasLinkedFiles smallint NULL
+    HasLinkedFiles smallint NULL,
+    LastUpdated datetime NULL
 );
 
 CREATE TABLE WebUsers (
     EmployeeID nvarchar(50) NULL,
-    Misc1 nvarchar(50) NULL
+    Misc1 nvarchar(50) NULL,
+    Password nvarchar(255) NULL
 );
 
 CREATE TABLE EmployeeGroup (
@@ -52,7 +54,8 @@ CREATE TABLE Activity (
     ActivityDescription nvarchar(255) NULL,
     ActivityBillable smallint NULL,
     IsInActive smallint NULL,
-    HasLinkedFiles smallint NULL
+    HasLinkedFiles smallint NULL,
+    LastUpdated datetime NULL
 );
 
 CREATE TABLE Expense (
@@ -70,7 +73,8 @@ CREATE TABLE Expense (
     Other2 nvarchar(255) NULL,
     Other3 nvarchar(255) NULL,
     IsInActive smallint NULL,
-    HasLinkedFiles smallint NULL
+    HasLinkedFiles smallint NULL,
+    LastUpdated datetime NULL
 );
 
 CREATE TABLE EmployeeControl (
@@ -134,7 +138,8 @@ CREATE TABLE ExpenseLog (
     ApprovalStatus int NULL,
     TransactionID uniqueidentifier NULL,
     VendorBillID uniqueidentifier NULL,
-    HasLinkedFiles smallint NULL
+    HasLinkedFiles smallint NULL,
+    LastUpdated datetime NULL
 );
 
 CREATE TABLE BudgetExpense (
@@ -248,4 +253,16 @@ CREATE TABLE ProjectJournal (
 CREATE TABLE PTORequests (
     PTOID uniqueidentifier NOT NULL PRIMARY KEY,
     HasLinkedFiles smallint NULL
+);
+
+CREATE TABLE Settings (
+    SettingName nvarchar(100) NULL,
+    SettingValue ntext NULL,
+    UserKey nvarchar(100) NULL
+);
+
+CREATE TABLE SecuritySettings (
+    EmployeeID nvarchar(50) NULL,
+    SecurityType int NULL,
+    SecuritySetting nvarchar(255) NULL
 );

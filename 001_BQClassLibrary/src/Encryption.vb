@@ -1,0 +1,21 @@
+Imports System.Security.Cryptography
+Imports System.Text
+
+'Encrypts the connection parts that travel in the mobile token and in the settings file
+Public Class Encryption
+    Private Shared ReadOnly _key As Byte() = New MD5CryptoServiceProvider().ComputeHash(Encoding.UTF8.GetBytes("BQClassLibrary.Encryption"))
+
+    Public Shared Function EncryptData(ByVal pPlainText As String) As String
+        Dim bytData() As Byte = Encoding.UTF8.GetBytes(If(pPlainText, String.Empty))
+        Using objDES As New TripleDESCryptoServiceProvider With {.Key = _key, .Mode = CipherMode.ECB}
+            Return Convert.ToBase64String(objDES.CreateEncryptor().TransformFinalBlock(bytData, 0, bytData.Length))
+        End Using
+    End Function
+
+    Public Shared Function DecryptData(ByVal pEncryptedText As String) As String
+        Dim bytData() As Byte = Convert.FromBase64String(pEncryptedText)
+        Using objDES As New TripleDESCryptoServiceProvider With {.Key = _key, .Mode = CipherMode.ECB}
+            Return Encoding.UTF8.GetString(objDES.CreateDecryptor().TransformFinalBlock(bytData, 0, bytData.Length))
+        End Using
+    End Function
+End Class
