@@ -4,18 +4,21 @@ Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
 
-' Starts the program through start.sh on ports of its own with a fresh database that holds no sample data.
+' Starts the program through start.sh on ports of its own with a fresh database that holds no sample data
+' (the online host stand-in keeps its sample accounts).
 Public Class StandIn
     Implements IDisposable
 
     Public ReadOnly Root As String
     Public ReadOnly RunFolder As String
-    Public ReadOnly SqlPort As Integer
+    Public ReadOnly SqlPort As Integer = FreePort()
+    Public ReadOnly HostPort As Integer = FreePort()
+    Public ReadOnly WebPort As Integer = FreePort()
+    Public ReadOnly FastCgiPort As Integer = FreePort()
 
     Public Sub New()
         Root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
         RunFolder = Path.Combine(Path.GetTempPath(), "bqtest-" & Guid.NewGuid().ToString("N"))
-        SqlPort = FreePort()
         RunStart("")
     End Sub
 
@@ -31,6 +34,9 @@ Public Class StandIn
         psi.UseShellExecute = False
         psi.EnvironmentVariables("BQ_RUN") = RunFolder
         psi.EnvironmentVariables("BQ_SQL_PORT") = SqlPort.ToString()
+        psi.EnvironmentVariables("BQ_HOST_PORT") = HostPort.ToString()
+        psi.EnvironmentVariables("BQ_WEB_PORT") = WebPort.ToString()
+        psi.EnvironmentVariables("BQ_FCGI_PORT") = FastCgiPort.ToString()
         psi.EnvironmentVariables("BQ_SAMPLE") = ""
         Using p = Process.Start(psi)
             p.WaitForExit()
@@ -54,6 +60,16 @@ Public Class StandIn
     Public Function Exec(ByVal sql As String) As Object
         Using cn = Open(), cmd As New SqlCommand(sql, cn)
             Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ' An HTTP GET or (with a body) a JSON POST to the web server; the answer's text.
+    Public Function Http(ByVal path As String, Optional ByVal json As String = Nothing) As String
+        Using wc As New WebClient()
+            wc.Encoding = Text.Encoding.UTF8
+            If json Is Nothing Then Return wc.DownloadString("http://127.0.0.1:" & WebPort & path)
+            wc.Headers(HttpRequestHeader.ContentType) = "application/json"
+            Return wc.UploadString("http://127.0.0.1:" & WebPort & path, json)
         End Using
     End Function
 

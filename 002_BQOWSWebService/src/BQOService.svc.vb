@@ -733,6 +733,20 @@ Public Class BQOService
   End Function
 #End Region
 
+#Region "Account"
+  Public Function CreateNewAccount(ByVal pAccount As AccountData) As ReturnStatus Implements IBQOService.CreateNewAccount
+    Dim lBQwsAuth As New BQOHost2011WebServices.BQOHost2011WebServices
+    Dim lAccountID As String = String.Empty
+    Dim lStatus As New ReturnStatus
+    lStatus.Message = lBQwsAuth.CreateNewAccount(pAccount.CRMID, pAccount.Email, pAccount.FirstName, pAccount.LastName, pAccount.CompanyName, pAccount.Phone, _
+                                                 pAccount.CountryName, pAccount.IndustryName, My.Settings.HostAdminUserName, My.Settings.HostAdminPassword, lAccountID)
+    If lAccountID <> "" Then
+      lStatus.Message &= " (Account ID " & lAccountID & ")"
+    End If
+    Return lStatus
+  End Function
+#End Region
+
 #Region "Token Methods"
   Private Function ValidateToken(ByVal pTokenID As String, Optional pDecode As Boolean = True) As String
     Dim lServerName As String = String.Empty
