@@ -20,6 +20,10 @@ Public Class StandIn
         Root = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
         RunFolder = Path.Combine(Path.GetTempPath(), "bqtest-" & Guid.NewGuid().ToString("N"))
         RunStart("")
+        ' The test fixture page that opens a session behind the licence check (LoginFixture)
+        Dim fixture = Path.Combine(Root, "tests", "LoginFixture")
+        File.Copy(Path.Combine(fixture, "bin", "Debug", "net48", "LoginFixture.dll"), Path.Combine(RunFolder, "site", "bin", "LoginFixture.dll"))
+        File.Copy(Path.Combine(fixture, "TestLogin.aspx"), Path.Combine(RunFolder, "site", "Mobile", "TestLogin.aspx"))
     End Sub
 
     Private Shared Function FreePort() As Integer

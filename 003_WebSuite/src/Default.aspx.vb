@@ -35,6 +35,7 @@ Public Class Mobile_Default
             End If
             lsBQVersion = "Version: " & lsBQVersion
             Session("ls_Version") = lsBQVersion
+            Label1.Text = lsBQVersion
             Session("BQAppMode") = ff_GetSettings("APPSETTINGS", "BQAPPMODE", Session("gs_SettingPath"))
 
 

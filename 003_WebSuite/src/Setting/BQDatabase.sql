@@ -266,3 +266,10 @@ CREATE TABLE SecuritySettings (
     SecurityType int NULL,
     SecuritySetting nvarchar(255) NULL
 );
+
+CREATE TABLE UserLog (
+    UserID nvarchar(50) NULL,
+    Action nvarchar(20) NULL,
+    LogDate datetime NULL,
+    IPAddress nvarchar(50) NULL
+);

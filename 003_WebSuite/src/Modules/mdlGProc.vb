@@ -1,0 +1,170 @@
+Imports System.Data.OleDb
+Imports System.Globalization
+Imports System.IO
+Imports BQClassLibrary
+
+'The WebSuite's shared procedures: session set-up at login, settings, security and data access
+Public Module mdlGProc
+
+    Private ReadOnly Property Session() As SessionState.HttpSessionState
+        Get
+            Return HttpContext.Current.Session
+        End Get
+    End Property
+
+    Private Function ff_Setting(ByVal pKey As String) As String
+        Return ff_GetSettings("APPSETTINGS", pKey, Session("gs_SettingPath"))
+    End Function
+
+#Region "Data access"
+    'The first column of the first row (an empty string when there is none); ? markers take pValues in order
+    Public Function gf_ExecuteQueryScalar(ByVal pSQL As String, ByVal pConn As OleDbConnection, ByVal ParamArray pValues() As Object) As Object
+        Using cmdData As New OleDbCommand(pSQL, pConn)
+            For Each objValue As Object In pValues
+                cmdData.Parameters.AddWithValue("?", objValue)
+            Next
+            Dim objResult As Object = cmdData.ExecuteScalar()
+            If objResult Is Nothing OrElse IsDBNull(objResult) Then Return ""
+            Return objResult
+        End Using
+    End Function
+
+    Private Function ff_Execute(ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Integer
+        Using cmdData As New OleDbCommand(pSQL, Session("cnGlobal"))
+            For Each objValue As Object In pValues
+                cmdData.Parameters.AddWithValue("?", objValue)
+            Next
+            Return cmdData.ExecuteNonQuery()
+        End Using
+    End Function
+#End Region
+
+#Region "Login"
+    'Opens the connection to the datafile that the settings file names and keeps it in Session("cnGlobal")
+    Public Sub gp_cnGlobal(ByVal pOpen As Boolean)
+        Dim cnGlobal As New OleDbConnection("Provider=SQLOLEDB;Data Source=" & ff_Setting("ServerName") & ";Initial Catalog=" & ff_Setting("InitialCatalog") & _
+                                            ";User ID=" & ff_Setting("UID") & ";Password=" & GlobalProc.BQDecrypt(ff_Setting("PWD")))
+        If pOpen Then cnGlobal.Open()
+        Session("cnGlobal") = cnGlobal
+    End Sub
+
+    'A web user of this product: a WebUsers row whose Misc1 starts with the product code of the settings file
+    Public Function gf_IsWebUser(ByVal pUserID As String, ByRef psValidate As String) As Boolean
+        Dim lsProdCode As String = GlobalProc.BQDecrypt(ff_Setting("ProdCode"))
+        Dim lsMisc1 As String = gf_ExecuteQueryScalar("SELECT Misc1 FROM WebUsers WHERE EmployeeID = ?", Session("cnGlobal"), pUserID).ToString()
+        If lsMisc1 = "" Then
+            psValidate = "Status: Invalid User ID."
+        ElseIf lsProdCode = "" OrElse Not lsMisc1.ToUpper().StartsWith(lsProdCode.ToUpper()) Then
+            psValidate = "Status: " & pUserID & " is not a web user of this product."
+        Else
+            Return True
+        End If
+        Return False
+    End Function
+
+    'The web password is kept encrypted in WebUsers; a valid one opens the user's session
+    Public Function gf_IsValidBQPassword(ByVal pUserID As String, ByVal pPassword As String, ByRef psValidate As String) As Boolean
+        Dim lsPassword As String = gf_ExecuteQueryScalar("SELECT Password FROM WebUsers WHERE EmployeeID = ?", Session("cnGlobal"), pUserID).ToString()
+        If lsPassword = "" OrElse GlobalProc.BQDecrypt(lsPassword) <> pPassword Then
+            psValidate = "Status: Invalid password."
+            Return False
+        End If
+        Session("gs_UserID") = pUserID
+        Session("gs_UserPassword") = pPassword
+        Return True
+    End Function
+
+    Public Sub gp_SetSecuritySessionVariables()
+        Session("gb_SecurityOn") = {"1", "-1", "TRUE"}.Contains(gf_GetSettings(Session("cnGlobal"), "SECURITY_ON", "0", False, "").ToUpper())
+        Session("gi_AllowProjectControl") = True
+    End Sub
+
+    'Security strings by type, per user ("1|0|1|...", an empty slot meaning allowed); "" when none is stored
+    Public Function gf_GetSecuritySettings(ByVal pSecurityType As Integer, ByVal pUserID As String, ByVal pConn As OleDbConnection, ByVal pUserLevel As Boolean) As String
+        Return gf_ExecuteQueryScalar("SELECT SecuritySetting FROM SecuritySettings WHERE EmployeeID = ? AND SecurityType = ?", pConn, If(pUserLevel, pUserID, ""), pSecurityType).ToString()
+    End Function
+
+    Public Sub gp_GetMainSecurity(ByVal pUserID As String)
+        Session("gs_MainSecurity") = gf_GetSecuritySettings(1, pUserID, Session("cnGlobal"), True)
+    End Sub
+
+    Public Sub gp_GetStandardReportsSecurity(ByVal pUserID As String)
+        Session("gs_StandardReportsSecurity") = gf_GetSecuritySettings(2, pUserID, Session("cnGlobal"), True)
+    End Sub
+
+    Public Sub gp_getOtherUserSecurity(ByVal pUserID As String)
+        Session("gs_OtherUserSecurity") = gf_GetSecuritySettings(3, pUserID, Session("cnGlobal"), True)
+    End Sub
+
+    Public Function gf_GetSystemSettingUserSecurity(ByVal pUserID As String) As Boolean
+        Session("gs_SystemSettingSecurity") = gf_GetSecuritySettings(4, pUserID, Session("cnGlobal"), True)
+        Return True
+    End Function
+
+    'Mode of the application, record limit, closing date, folders and company name
+    Public Sub gp_GetWebiSettings()
+        Dim cnGlobal As OleDbConnection = Session("cnGlobal")
+        Session("Mode") = ff_Setting("BQAPPMODE").ToUpper()
+        Session("MaximumRecords") = CInt(gf_GetSettings(cnGlobal, "WEBI_MAXRECORDS", "1000", False, ""))
+        Session("gs_ClosingDate") = CDate(gf_GetSettings(cnGlobal, "CLOSING_DATE", "1900-01-01", False, ""))
+        Session("AllowNegTE") = CBool(gf_GetSettings(cnGlobal, "ALLOW_NEGATIVE_TE", "False", False, ""))
+        Session("InvoicesPath") = gf_GetSettings(cnGlobal, "INVOICES_PATH", HttpRuntime.AppDomainAppPath & "Invoices", False, "")
+        Session("LinkedFilePath") = gf_GetSettings(cnGlobal, "LINKED_FILES_PATH", HttpRuntime.AppDomainAppPath & "LinkedFiles", False, "")
+        Session("gs_CoName") = gf_GetSettings(cnGlobal, "COMPANY_NAME", "", False, "")
+    End Sub
+
+    Public Sub gp_SetDecFormat()
+        Session("Decimal_Places") = CInt(gf_GetSettings(Session("cnGlobal"), "DECIMAL_PLACES", "2", False, ""))
+    End Sub
+
+    Public Sub gp_GetCustomLabels()
+        For Each lsLabel As String() In {New String() {"gs_Project_CusLabels_0", "Project"}, New String() {"gs_Employee_CusLabels_0", "Employee"}, _
+                                         New String() {"EC_CustomLabel", "Expense"}, New String() {"VNDRCustonLabel", "Vendor"}, _
+                                         New String() {"PurchaseOrder_CustomLabel", "Purchase Order"}, New String() {"Budget_CustomLabel", "Budget"}}
+            Session(lsLabel(0)) = gf_GetSettings(Session("cnGlobal"), "LABEL_" & lsLabel(1).ToUpper().Replace(" ", ""), lsLabel(1), False, "")
+        Next
+    End Sub
+
+    Public Sub gp_GetCustomActivities()
+        Session("gs_Activity_CusLabels_0") = gf_GetSettings(Session("cnGlobal"), "LABEL_ACTIVITY", "Activity", False, "")
+    End Sub
+
+    'LOGON / LOGOFF rows of the user log; a failure leaves its message in Session("gsMessage")
+    Public Function gf_UserLog(ByVal pUserID As String, ByVal pAction As String) As Boolean
+        Try
+            ff_Execute("INSERT INTO UserLog (UserID, Action, LogDate, IPAddress) VALUES (?, ?, ?, ?)", pUserID, pAction, Now, Session("gs_ClientIPAddress") & "")
+            Return True
+        Catch ex As Exception
+            Session("gsMessage") = "Status: " & ex.Message
+            Return False
+        End Try
+    End Function
+
+    Public Sub WriteToEventLogFile(ByVal pUserID As String, ByVal pCategory As String, ByVal pEvent As String, ByVal pDetail As String)
+        File.AppendAllText(HttpRuntime.AppDomainAppPath & "Setting\BQEventLog.txt", String.Join(vbTab, Now.ToString("s"), pUserID, pCategory, pEvent, pDetail) & vbCrLf)
+    End Sub
+
+    'The browser's language, kept for the session
+    Public Sub gp_SetCultureSessions()
+        Dim lsLanguages() As String = HttpContext.Current.Request.UserLanguages
+        Session("gs_Culture") = If(lsLanguages Is Nothing OrElse lsLanguages.Length = 0, "en-US", lsLanguages(0).Split(";"c)(0))
+    End Sub
+
+    Public Function gs_InitializeGlobilization() As String
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Session("gs_Culture"))
+        Catch ex As CultureNotFoundException
+        End Try
+        Return Threading.Thread.CurrentThread.CurrentCulture.Name
+    End Function
+#End Region
+
+#Region "Settings"
+    'A setting of the Settings table, for all users or (pPerUser) for the user key; the default when none is stored
+    Public Function gf_GetSettings(ByVal pConn As OleDbConnection, ByVal pKey As String, ByVal pDefault As String, ByVal pPerUser As Boolean, ByVal pUserKey As String) As String
+        Dim lsValue As String = gf_ExecuteQueryScalar("SELECT SettingValue FROM Settings WHERE SettingName = ? AND ISNULL(UserKey, '') = ?", pConn, pKey, If(pPerUser, pUserKey, "")).ToString()
+        Return If(lsValue = "", pDefault, lsValue)
+    End Function
+#End Region
+
+End Module

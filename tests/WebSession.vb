@@ -1,0 +1,59 @@
+Imports System.Collections.Specialized
+Imports System.IO
+Imports System.Net
+Imports System.Text.RegularExpressions
+
+' A browser session on the web server: cookies kept, redirects followed, forms posted back with their state.
+Public Class WebSession
+    Private ReadOnly baseUrl As String
+    Private ReadOnly cookies As New CookieContainer()
+    Public Url As String
+    Public Html As String
+
+    Public Sub New(ByVal db As StandIn)
+        baseUrl = "http://127.0.0.1:" & db.WebPort
+    End Sub
+
+    Private Function Send(ByVal path As String, ByVal body As String) As String
+        Dim req = CType(WebRequest.Create(If(path.StartsWith("http"), path, baseUrl & path)), HttpWebRequest)
+        req.CookieContainer = cookies
+        If body IsNot Nothing Then
+            req.Method = "POST"
+            req.ContentType = "application/x-www-form-urlencoded"
+            Using w As New StreamWriter(req.GetRequestStream())
+                w.Write(body)
+            End Using
+        End If
+        Using resp = req.GetResponse(), r As New StreamReader(resp.GetResponseStream())
+            Url = resp.ResponseUri.AbsolutePath
+            Html = r.ReadToEnd()
+        End Using
+        Return Html
+    End Function
+
+    Public Function [Get](ByVal path As String) As String
+        Return Send(path, Nothing)
+    End Function
+
+    ' Posts the current page's form back with its hidden fields and the given fields (a button's name and value included).
+    Public Function Post(ByVal fields As NameValueCollection) As String
+        Dim values As New NameValueCollection()
+        For Each m As Match In Regex.Matches(Html, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
+            values(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
+        Next
+        values.Add(fields)
+        Dim action = Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value
+        Dim target = New Uri(New Uri(baseUrl & Url), WebUtility.HtmlDecode(action)).ToString()
+        Return Send(target, String.Join("&", values.AllKeys.Select(Function(k) k & "=" & Uri.EscapeDataString(values(k)))))
+    End Function
+
+    ' The text of the element with this id.
+    Public Function Text(ByVal id As String) As String
+        Return WebUtility.HtmlDecode(Regex.Match(Html, "id=""" & id & """[^>]*>([^<]*)<").Groups(1).Value)
+    End Function
+
+    ' Opens a session behind the licence check through the test fixture page.
+    Public Sub Login(ByVal uid As String, ByVal pwd As String, Optional ByVal mode As String = "")
+        [Get]("/Mobile/TestLogin.aspx?uid=" & uid & "&pwd=" & pwd & "&Mode=" & mode)
+    End Sub
+End Class
