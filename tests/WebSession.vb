@@ -41,10 +41,23 @@ Public Class WebSession
         For Each m As Match In Regex.Matches(Html, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
             values(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
         Next
-        values.Add(fields)
+        For Each k As String In fields.AllKeys
+            values(k) = fields(k)
+        Next
         Dim action = Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value
         Dim target = New Uri(New Uri(baseUrl & Url), WebUtility.HtmlDecode(action)).ToString()
         Return Send(target, String.Join("&", values.AllKeys.Select(Function(k) k & "=" & Uri.EscapeDataString(values(k)))))
+    End Function
+
+    ' Posts back the link (a LinkButton or a sortable header) that shows this text; the n-th one when several do.
+    Public Function Click(ByVal linkText As String, Optional ByVal n As Integer = 0) As String
+        Dim target = Regex.Matches(Html, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">" & Regex.Escape(linkText) & "</a>")(n).Groups(1).Value
+        Return Post(New NameValueCollection From {{"__EVENTTARGET", target}})
+    End Function
+
+    ' Chooses a value in an auto-postback drop-down list.
+    Public Function Choose(ByVal listID As String, ByVal value As String) As String
+        Return Post(New NameValueCollection From {{listID, value}, {"__EVENTTARGET", listID}})
     End Function
 
     ' The text of the element with this id.

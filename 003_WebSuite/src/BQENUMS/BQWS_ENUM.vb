@@ -92,4 +92,12 @@ Public Enum BQWS_ViewBY
     ReferenceNum = 4
 End Enum
 
+''' <summary>
+''' The service a workflow row belongs to (WorkFlow.SrvcType).
+''' </summary>
+Public Enum BQWS_SrvcTypes
+    TimeTracking = 1
+    ExpenseLog = 2
+End Enum
+
 End Namespace

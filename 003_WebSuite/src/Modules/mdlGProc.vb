@@ -29,6 +29,39 @@ Public Module mdlGProc
         End Using
     End Function
 
+    'The rows of one page (pages start at 0; none past the maximum number of records), or all rows, in a table named "WS"
+    Public Function gf_GetDataTable(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal pPage As Integer, ByVal pPageSize As Integer, ByVal pMaxRecords As Integer, ByVal pGetAll As Boolean) As DataTable
+        Dim dtblData As New DataTable("WS")
+        Using daData As New OleDbDataAdapter(pSQL, pConn)
+            daData.Fill(dtblData)
+        End Using
+        If Not pGetAll Then
+            Dim iFirst As Integer = pPage * pPageSize
+            Dim iLast As Integer = If(pMaxRecords > 0, Math.Min(iFirst + pPageSize, pMaxRecords), iFirst + pPageSize) - 1
+            For iRow As Integer = dtblData.Rows.Count - 1 To 0 Step -1
+                If iRow < iFirst OrElse iRow > iLast Then dtblData.Rows.RemoveAt(iRow)
+            Next
+            dtblData.AcceptChanges()
+        End If
+        Return dtblData
+    End Function
+
+    'Deletes a record by its key (a GUID or a text key); 0 when the row is gone
+    Public Function gf_DeleteRecord(ByVal pID As String, ByVal pKeyType As String, ByVal pKeyField As String, ByVal pTable As String, ByVal pDataProvider As String, ByVal pConn As OleDbConnection) As Short
+        Dim objKey As Object = If(pKeyType.ToUpper() = "GUID", CObj(New Guid(pID)), pID)
+        Using cmdData As New OleDbCommand("DELETE FROM " & pTable & " WHERE " & pKeyField & " = ?", pConn)
+            cmdData.Parameters.AddWithValue("?", objKey)
+            cmdData.ExecuteNonQuery()
+        End Using
+        Return If(CInt(gf_ExecuteQueryScalar("SELECT COUNT(*) FROM " & pTable & " WHERE " & pKeyField & " = ?", pConn, objKey)) = 0, 0, 1)
+    End Function
+
+    'Removes the approval workflow rows of a deleted time or expense entry (all of them, or only those not yet acted on)
+    Public Function gf_DeleteFromWorkFlow(ByVal pRecordID As String, ByVal pAllSteps As Boolean, ByVal pTransaction As Object, ByVal pSrvcType As BQENUMS.BQWS_SrvcTypes) As Boolean
+        ff_Execute("DELETE FROM WorkFlow WHERE RecordID = ? AND SrvcType = ?" & If(pAllSteps, "", " AND ISNULL(ApprovalStatus, 0) = 0"), pRecordID, CInt(pSrvcType))
+        Return True
+    End Function
+
     Private Function ff_Execute(ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Integer
         Using cmdData As New OleDbCommand(pSQL, Session("cnGlobal"))
             For Each objValue As Object In pValues
@@ -157,6 +190,48 @@ Public Module mdlGProc
         End Try
         Return Threading.Thread.CurrentThread.CurrentCulture.Name
     End Function
+#End Region
+
+#Region "Dates"
+    Public ReadOnly Property gs_SecurityPermissionMessage() As String
+        Get
+            Return "<center><font face=Arial><b>You do not have proper permissions to access this page.<br>Please contact your System Administrator.<br>"
+        End Get
+    End Property
+
+    'vbSunday (1) to vbSaturday (7) for a day name of the current culture
+    Public Function gf_ConvertWeekDayToNumber(ByVal pDayName As String) As Integer
+        Return Array.FindIndex(CultureInfo.CurrentCulture.DateTimeFormat.DayNames, Function(d) d.Equals(pDayName.Trim(), StringComparison.OrdinalIgnoreCase)) + 1
+    End Function
+
+    Public Function gf_ConvertDateToString(ByVal pDay As Integer, ByVal pMonth As Integer, ByVal pYear As Integer) As String
+        Return New Date(pYear, pMonth, pDay).ToShortDateString()
+    End Function
+
+    Public Function gf_ConvertDateToISOFormat(ByVal pDate As Date) As String
+        Return pDate.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
+    End Function
+
+    Public Function MakeUSDATE(ByVal pDate As Date, ByVal pWithTime As Boolean) As String
+        Return pDate.ToString(If(pWithTime, "MM/dd/yyyy HH:mm:ss", "MM/dd/yyyy"), CultureInfo.InvariantCulture)
+    End Function
+
+    'First and last day of a period of the viewers (TODAY, THIS WEEK, LAST WEEK, THIS MONTH, LAST MONTH, THIS YEAR,
+    'LAST YEAR, ALL); weeks begin on Session("FirstDayOfWeek")
+    Public Sub gp_selStaticDate(ByVal pPeriod As String, ByRef pStartDate As Date, ByRef pEndDate As Date)
+        Dim dToday As Date = Date.Today
+        Dim dWeekStart As Date = dToday.AddDays(-((Weekday(dToday) - CInt(If(Session("FirstDayOfWeek"), 1)) + 7) Mod 7))
+        Select Case pPeriod
+            Case "TODAY" : pStartDate = dToday : pEndDate = dToday
+            Case "THIS WEEK" : pStartDate = dWeekStart : pEndDate = dWeekStart.AddDays(6)
+            Case "LAST WEEK" : pStartDate = dWeekStart.AddDays(-7) : pEndDate = dWeekStart.AddDays(-1)
+            Case "THIS MONTH" : pStartDate = New Date(dToday.Year, dToday.Month, 1) : pEndDate = pStartDate.AddMonths(1).AddDays(-1)
+            Case "LAST MONTH" : pStartDate = New Date(dToday.Year, dToday.Month, 1).AddMonths(-1) : pEndDate = pStartDate.AddMonths(1).AddDays(-1)
+            Case "THIS YEAR" : pStartDate = New Date(dToday.Year, 1, 1) : pEndDate = New Date(dToday.Year, 12, 31)
+            Case "LAST YEAR" : pStartDate = New Date(dToday.Year - 1, 1, 1) : pEndDate = New Date(dToday.Year - 1, 12, 31)
+            Case Else : pStartDate = New Date(1900, 1, 1) : pEndDate = New Date(2999, 12, 31)
+        End Select
+    End Sub
 #End Region
 
 #Region "Settings"

@@ -273,3 +273,10 @@ CREATE TABLE UserLog (
     LogDate datetime NULL,
     IPAddress nvarchar(50) NULL
 );
+
+CREATE TABLE WorkFlow (
+    WorkFlowID uniqueidentifier NOT NULL PRIMARY KEY,
+    RecordID nvarchar(50) NULL,
+    SrvcType int NULL,
+    ApprovalStatus int NULL
+);
