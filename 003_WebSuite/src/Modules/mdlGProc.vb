@@ -4,7 +4,7 @@ Imports System.IO
 Imports BQClassLibrary
 
 'The WebSuite's shared procedures: session set-up at login, settings, security and data access
-Public Module mdlGProc
+Partial Public Module mdlGProc
 
     Private ReadOnly Property Session() As SessionState.HttpSessionState
         Get
