@@ -79,5 +79,6 @@ Public Class StandIn
 
     Public Sub Dispose() Implements IDisposable.Dispose
         RunStart("stop")
+        Directory.Delete(RunFolder, True)
     End Sub
 End Class

@@ -15,6 +15,7 @@ Public Class mAddEditEL
 
         If Not Page.IsPostBack Then
 
+            fp_GetExpenseLogUserSecurity(Session("gs_UserID"))
             fp_GetOtherSettings()
             If Session("gs_DataProvider").ToString.ToUpper = "JET" Then
                 obj_GetDataTable = New GetDataTables(CType(Session("cnGlobal"), OleDb.OleDbConnection), BQENUMS.BQWS_DataBaseType.MSAccess)
@@ -762,7 +763,7 @@ Public Class mAddEditEL
         End If
 
         DaysToAdjust = DateDiff(DateInterval.Day, CDate(sDate), CDate(Now.ToShortDateString))
-        If Session("giELAdjustDateBeyondSystemSettings") = False Then
+        If Session("giELAllowAdjustDate") = False Then
             iDateEnteredPreviousExpense = Session("DATE_ENT_OLDER_EXP")
             iDateEnteredFutureExpense = Session("DATE_ENT_GREATER_EXP")
 
@@ -979,7 +980,7 @@ Public Class mAddEditEL
         End If
 
         Dim DaysToAdjust As Integer = DateDiff(DateInterval.Day, CDate(sDate), CDate(Now.ToShortDateString))
-        If Session("giTEAdjustDateBeyondSystemSettings") = False Then
+        If Session("giELAllowAdjustDate") = False Then
             'Compare Dayys based on security
             Dim iDateEnteredPreviousExpense As Integer = Session("DATE_ENT_OLDER_EXP")
             Dim iDateEnteredFutureExpense As Integer = Session("DATE_ENT_GREATER_EXP")

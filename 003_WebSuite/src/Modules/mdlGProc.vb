@@ -204,8 +204,17 @@ Partial Public Module mdlGProc
         Return Array.FindIndex(CultureInfo.CurrentCulture.DateTimeFormat.DayNames, Function(d) d.Equals(pDayName.Trim(), StringComparison.OrdinalIgnoreCase)) + 1
     End Function
 
-    Public Function gf_ConvertDateToString(ByVal pDay As Integer, ByVal pMonth As Integer, ByVal pYear As Integer) As String
-        Return New Date(pYear, pMonth, pDay).ToShortDateString()
+    'The month may be given by its number or by its (abbreviated) name of the current culture
+    Public Function gf_ConvertDateToString(ByVal pDay As Object, ByVal pMonth As Object, ByVal pYear As Object) As String
+        Dim iMonth As Integer
+        If IsNumeric(pMonth) Then
+            iMonth = CInt(pMonth)
+        Else
+            With CultureInfo.CurrentCulture.DateTimeFormat
+                iMonth = Math.Max(Array.IndexOf(.AbbreviatedMonthNames, pMonth), Array.IndexOf(.MonthNames, pMonth)) + 1
+            End With
+        End If
+        Return New Date(CInt(pYear), iMonth, CInt(pDay)).ToShortDateString()
     End Function
 
     Public Function gf_ConvertDateToISOFormat(ByVal pDate As Date) As String

@@ -139,7 +139,17 @@ CREATE TABLE ExpenseLog (
     TransactionID uniqueidentifier NULL,
     VendorBillID uniqueidentifier NULL,
     HasLinkedFiles smallint NULL,
-    LastUpdated datetime NULL
+    LastUpdated datetime NULL,
+    ApprovedBy nvarchar(50) NULL,
+    ELTax1 decimal(18,4) NULL,
+    ELTax2 decimal(18,4) NULL,
+    ELTax3 decimal(18,4) NULL,
+    ShowMemoOnJournal smallint NULL,
+    ShowMemoOnInvoice smallint NULL,
+    Other1 nvarchar(255) NULL,
+    Other2 nvarchar(255) NULL,
+    Other3 nvarchar(255) NULL,
+    IsSub smallint NULL
 );
 
 CREATE TABLE BudgetExpense (
