@@ -14,6 +14,10 @@ Namespace Global.System.Data.OleDb
             Return Sql.Fill(dataTable)
         End Function
 
+        Public Function Fill(startRecord As Integer, maxRecords As Integer, dataTable As DataTable) As Integer
+            Return Sql.Fill(startRecord, maxRecords, dataTable)
+        End Function
+
         Public Function Update(dataTable As DataTable) As Integer
             If Builder IsNot Nothing Then Sql.InsertCommand = Builder.InsertCommand(Sql.SelectCommand, dataTable)
             Return Sql.Update(dataTable)

@@ -364,7 +364,7 @@ Namespace BQWebSuite_ProjectControl
                                       "(CASE WHEN ACTIVITY.IsInActive=0 THEN 0 ELSE 0 END) AS IsAssigned,'0' as ControlBillable,(CASE WHEN (ACTIVITY.IsInActive=0)THEN -1 ELSE 0 END) AS IsActive,'' as EClassification " & _
                                       " FROM  Activity where " & _
                                       "Activity.ActivityID  NOT IN (select  ProjectControl.ControlID " & _
-                                      "from ProjectControl WHERE ( ProjectControl.ProjectID='" & SqlText(Me._ProjectID) & "'  AND ProjectControl.ControlType=2 ) and ACTIVITY.IsInActive=0)"
+                                      "from ProjectControl WHERE ( ProjectControl.ProjectID='" & SqlText(Me._ProjectID) & "'  AND ProjectControl.ControlType=2 )) and ACTIVITY.IsInActive=0"
 
                     Else
                         strActQuery = "SELECT DISTINCT Activity.ActivityID as ItemID,Activity.ActivityBillable as Billable, Activity.ActivityDescription as Item1, " & _
