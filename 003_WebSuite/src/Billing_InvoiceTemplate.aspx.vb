@@ -31,7 +31,7 @@ Partial Public Class Billing_InvoiceTemplate
         Parentnode.Text = "Invoices"
         ' The root value is the last segment of the path, so "D:\Data\Invoices" gives "Invoices".
         ' File node ValuePaths start with it and are used as URLs relative to "../".
-        Parentnode.Value = fs_InvoiceDir.Substring(fs_InvoiceDir.LastIndexOf("\") + 1, fs_InvoiceDir.Length - (fs_InvoiceDir.LastIndexOf("\") + 1))
+        Parentnode.Value = Path.GetFileName(fs_InvoiceDir)
         Parentnode.SelectAction = TreeNodeSelectAction.SelectExpand
         tv.Nodes.Add(Parentnode)
         ' A failure listing the folders is swallowed, which leaves only the root node.
@@ -43,21 +43,21 @@ Partial Public Class Billing_InvoiceTemplate
                 Dim node1 As New TreeNode
 
                 node1.SelectAction = TreeNodeSelectAction.SelectExpand
-                node1.Text = str.Substring(str.LastIndexOf("\") + 1, str.Length - (str.LastIndexOf("\") + 1))
-                node1.Value = str.Substring(str.LastIndexOf("\") + 1, str.Length - (str.LastIndexOf("\") + 1))
+                node1.Text = Path.GetFileName(str)
+                node1.Value = Path.GetFileName(str)
                 node1.Expanded = False
                 node1.PopulateOnDemand = True
 
                 Parentnode.ChildNodes.Add(node1)
-                If Me.ViewState("FolderName") = str.Substring(str.LastIndexOf("\") + 1, str.Length - (str.LastIndexOf("\") + 1)) Then
+                If Me.ViewState("FolderName") = Path.GetFileName(str) Then
                     node1.Selected = True
+                    ' The children are filled here, so populating on demand is turned off first:
+                    ' on Mono the first use of ChildNodes already raises TreeNodePopulate.
+                    node1.PopulateOnDemand = False
                     ' This reads tv.SelectedNode, so node1 must be marked selected before the
                     ' call.
                     fp_CustomTreeNodePopulate()
                     node1.Expanded = True
-                    ' The children are already filled here, so populating on demand is turned off
-                    ' to stop TreeNodePopulate from adding them again.
-                    node1.PopulateOnDemand = False
 
                 End If
 

@@ -156,7 +156,7 @@ Inherits System.Web.UI.Page
         End If
 
         Dim ls_Script As String
-        ls_Script = "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" + ViewState("Temp_MessageID").ToString
+        ls_Script = "<script language=Javascript> var Wnd=window.open('../FileAttach/UploadFile.aspx?ID=" + ViewState("Temp_MessageID").ToString
         ' The attach page files the upload under the temporary GUID with type 16. Sending looks it
         ' up again by that GUID.
         ls_Script = ls_Script + "&Type=" + CStr(16) + "'" 'type 16 represent message
@@ -215,7 +215,7 @@ Inherits System.Web.UI.Page
             ddEmployeeGroup.DataSource = lds_Table
             ddEmployeeGroup.DataBind()
             'Check unread message
-            li_ID = gf_ExecuteQueryScalar("SELECT COUNT(*) FROM MessageTable WHERE MessageTo='" & Session("gs_UserID") & "' AND MessageReaded=0 AND DeleteStatus <> 2;", CType(Session("cnGlobal"), OleDbConnection))
+            li_ID = gf_ExecuteQueryScalar("SELECT COUNT(*) FROM MessageTable WHERE MessageTo='" & Session("gs_UserID") & "' AND MessageReaded=0 AND DeleteStatus <> 2;", CType(Session("cnGlobal"), OleDbConnection)).ToString()
             ' Unread means MessageReaded=0 and DeleteStatus other than 2. This is the same rule
             ' the inbox count relies on after each send.
             lnkInbox.Text = "Inbox" & IIf(li_ID = "" Or li_ID = 0, "", " (" & li_ID & ")")
@@ -440,7 +440,7 @@ Inherits System.Web.UI.Page
                                 ls_MessageFilePath += "VALUES ("
                                 ls_MessageFilePath += gf_AppendSQLInsertString(Guid.NewGuid().ToString(), "GUID", Session("gs_DataProvider")) & ","  'LinkedFileID 
                                 ls_MessageFilePath += gf_AppendSQLInsertString(ls_MessageID.ToString(), "GUID", Session("gs_DataProvider")) & ","  'Link new record ID 
-                                ' Entry type 16 must match the Type passed to FileAttach.aspx when
+                                ' Entry type 16 must match the Type passed to UploadFile.aspx when
                                 ' the file was first attached.
                                 ls_MessageFilePath += gf_AppendSQLInsertString(CStr(16), "Number", Session("gs_DataProvider")) & "," 'Entry type
 

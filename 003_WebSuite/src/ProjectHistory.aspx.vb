@@ -518,7 +518,7 @@ Partial Public Class ProjectHistory
         ls_sql = "SELECT  PODetailID, SUM(UnitsReceived) AS UR FROM PurchaseOrderReceived GROUP BY PODetailID;"
 
         ldt_PODetailReceived.TableName = "PurchaseOrderReceived"
-        ldt_PODetailReceived = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, False)
+        ldt_PODetailReceived = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, True)
 
         '20100225 - added false because SQL table names case sensitive YES while others values are NO and field names were getting set as upper case
         _dsVendorBillsAndPruchaseOrder.CaseSensitive = False
@@ -637,7 +637,7 @@ Partial Public Class ProjectHistory
         ls_sql = ls_sql & "AS TransactionID, MAX(ExpenseLog.ELBilled) AS TEBillStatus, SUM(ExpenseLog.ELChgAmt) AS Amount "
         ls_sql = ls_sql & "FROM VendorBill, ExpenseLog WHERE VendorBill.VendorBillID = ExpenseLog.VendorBillID GROUP BY ProjectID, VendorBill.BillNumber"
 
-        ldt_temp = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, False)
+        ldt_temp = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, True)
         'Now create a datatable to conatin records and total amount of bills based on tmesheets and expense logs
         ldt_VendorBills = New DataTable("VendorBills")
         ldt_VendorBills.Columns.Add("Bill Number", GetType(System.String))
