@@ -14,12 +14,12 @@ Public Class WebSession
         baseUrl = "http://127.0.0.1:" & db.WebPort
     End Sub
 
-    Private Function Send(ByVal path As String, ByVal body As String) As String
+    Private Function Send(ByVal path As String, ByVal body As String, Optional ByVal contentType As String = "application/x-www-form-urlencoded") As String
         Dim req = CType(WebRequest.Create(If(path.StartsWith("http"), path, baseUrl & path)), HttpWebRequest)
         req.CookieContainer = cookies
         If body IsNot Nothing Then
             req.Method = "POST"
-            req.ContentType = "application/x-www-form-urlencoded"
+            req.ContentType = contentType
             Using w As New StreamWriter(req.GetRequestStream())
                 w.Write(body)
             End Using
@@ -37,6 +37,22 @@ Public Class WebSession
 
     ' Posts the current page's form back with its hidden fields and the given fields (a button's name and value included).
     Public Function Post(ByVal fields As NameValueCollection) As String
+        Dim values = FormValues(fields)
+        Return Send(FormTarget(), String.Join("&", values.AllKeys.Select(Function(k) k & "=" & Uri.EscapeDataString(values(k)))))
+    End Function
+
+    ' Posts the form as multipart/form-data: its hidden fields, the given fields and one file (input name, file name, text).
+    Public Function PostFile(ByVal fields As NameValueCollection, ByVal input As String, ByVal fileName As String, ByVal text As String) As String
+        Dim values = FormValues(fields), b = "----bq" & Guid.NewGuid().ToString("N"), body As New Text.StringBuilder()
+        For Each k As String In values.AllKeys
+            body.Append("--" & b & vbCrLf & "Content-Disposition: form-data; name=""" & k & """" & vbCrLf & vbCrLf & values(k) & vbCrLf)
+        Next
+        body.Append("--" & b & vbCrLf & "Content-Disposition: form-data; name=""" & input & """; filename=""" & fileName & """" & vbCrLf &
+                    "Content-Type: application/octet-stream" & vbCrLf & vbCrLf & text & vbCrLf & "--" & b & "--" & vbCrLf)
+        Return Send(FormTarget(), body.ToString(), "multipart/form-data; boundary=" & b)
+    End Function
+
+    Private Function FormValues(ByVal fields As NameValueCollection) As NameValueCollection
         Dim values As New NameValueCollection()
         For Each m As Match In Regex.Matches(Html, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
             values(m.Groups(1).Value) = WebUtility.HtmlDecode(m.Groups(2).Value)
@@ -44,9 +60,12 @@ Public Class WebSession
         For Each k As String In fields.AllKeys
             values(k) = fields(k)
         Next
+        Return values
+    End Function
+
+    Private Function FormTarget() As String
         Dim action = Regex.Match(Html, "<form[^>]*action=""([^""]*)""").Groups(1).Value
-        Dim target = New Uri(New Uri(baseUrl & Url), WebUtility.HtmlDecode(action)).ToString()
-        Return Send(target, String.Join("&", values.AllKeys.Select(Function(k) k & "=" & Uri.EscapeDataString(values(k)))))
+        Return New Uri(New Uri(baseUrl & Url), WebUtility.HtmlDecode(action)).ToString()
     End Function
 
     ' Posts back the link (a LinkButton or a sortable header) that shows this text; the n-th one when several do.
