@@ -52,6 +52,7 @@ rm -rf "$RUN/site"
 cp -rs "$ROOT/003_WebSuite/src" "$RUN/site"
 cp -rs "$ROOT/002_BQOWSWebService/src" "$RUN/site/BQOWS"
 relink "$ROOT/003_WebSuite/src/Setting/BQWEBIS2011.ini" "$RUN/site/Setting/BQWEBIS2011.ini"
+mkdir -p "$RUN/site/Invoices" "$RUN/site/LinkedFiles"   # the folders that the settings' defaults name
 relink "$ROOT/002_BQOWSWebService/src/web.config" "$RUN/site/BQOWS/web.config"
 
 fastcgi-mono-server4 "/applications=/:$RUN/site/,/BQOWS:$RUN/site/BQOWS/" "/socket=tcp:127.0.0.1:$FCGI_PORT" \

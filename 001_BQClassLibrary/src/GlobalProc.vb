@@ -55,16 +55,14 @@ Public Module GlobalProc
         Return gf_GetDataTableSQL(pSQL, cnGlobal, lstParams.ToArray())
     End Function
 
-    'One page of the rows (page numbers start at 0), or all rows; never past the maximum number of records
+    'The rows from the start of a page (pages start at 0), at most pMaxRecords of them (0: no limit), or all rows
     Friend Function gf_GetPageSQL(ByVal cnGlobal As SqlConnection, ByVal pSQL As String, ByVal pPage As Integer, ByVal pPageSize As Integer, ByVal pMaxRecords As Integer, ByVal pGetAll As Boolean) As DataTable
         Dim dtblData As New DataTable
-        Dim iCount As Integer = pPageSize
         Using daData As New SqlDataAdapter(pSQL, cnGlobal)
             If pGetAll Then
                 daData.Fill(dtblData)
             Else
-                If pMaxRecords > 0 Then iCount = Math.Min(iCount, pMaxRecords - pPage * pPageSize)
-                If iCount > 0 Then daData.Fill(pPage * pPageSize, iCount, dtblData)
+                daData.Fill(pPage * pPageSize, If(pMaxRecords > 0, pMaxRecords, Integer.MaxValue), dtblData)
             End If
         End Using
         Return dtblData

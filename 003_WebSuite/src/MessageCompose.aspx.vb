@@ -156,7 +156,7 @@ Inherits System.Web.UI.Page
         End If
 
         Dim ls_Script As String
-        ls_Script = "<script language=Javascript> var Wnd=window.open('../FileAttach/FileAttach.aspx?ID=" + ViewState("Temp_MessageID").ToString
+        ls_Script = "<script language=Javascript> var Wnd=window.open('../FileAttach/UploadFile.aspx?ID=" + ViewState("Temp_MessageID").ToString
         ' The attach page files the upload under the temporary GUID with type 16. Sending looks it
         ' up again by that GUID.
         ls_Script = ls_Script + "&Type=" + CStr(16) + "'" 'type 16 represent message
@@ -440,7 +440,7 @@ Inherits System.Web.UI.Page
                                 ls_MessageFilePath += "VALUES ("
                                 ls_MessageFilePath += gf_AppendSQLInsertString(Guid.NewGuid().ToString(), "GUID", Session("gs_DataProvider")) & ","  'LinkedFileID 
                                 ls_MessageFilePath += gf_AppendSQLInsertString(ls_MessageID.ToString(), "GUID", Session("gs_DataProvider")) & ","  'Link new record ID 
-                                ' Entry type 16 must match the Type passed to FileAttach.aspx when
+                                ' Entry type 16 must match the Type passed to UploadFile.aspx when
                                 ' the file was first attached.
                                 ls_MessageFilePath += gf_AppendSQLInsertString(CStr(16), "Number", Session("gs_DataProvider")) & "," 'Entry type
 

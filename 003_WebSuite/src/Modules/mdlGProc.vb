@@ -17,19 +17,20 @@ Partial Public Module mdlGProc
     End Function
 
 #Region "Data access"
-    'The first column of the first row (an empty string when there is none); ? markers take pValues in order
-    Public Function gf_ExecuteQueryScalar(ByVal pSQL As String, ByVal pConn As OleDbConnection, ByVal ParamArray pValues() As Object) As Object
+    'The first column of the first row as text (an empty string when there is none); ? markers take pValues in order
+    Public Function gf_ExecuteQueryScalar(ByVal pSQL As String, ByVal pConn As OleDbConnection, ByVal ParamArray pValues() As Object) As String
         Using cmdData As New OleDbCommand(pSQL, pConn)
             For Each objValue As Object In pValues
                 cmdData.Parameters.AddWithValue("?", objValue)
             Next
             Dim objResult As Object = cmdData.ExecuteScalar()
             If objResult Is Nothing OrElse IsDBNull(objResult) Then Return ""
-            Return objResult
+            Return objResult.ToString()
         End Using
     End Function
 
-    'The rows of one page (pages start at 0; none past the maximum number of records), or all rows, in a table named "WS"
+    'The rows from the start of a page (pages start at 0), at most pMaxRecords of them (0: no limit), or all rows,
+    'in a table named "WS"
     Public Function gf_GetDataTable(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal pPage As Integer, ByVal pPageSize As Integer, ByVal pMaxRecords As Integer, ByVal pGetAll As Boolean) As DataTable
         Dim dtblData As New DataTable("WS")
         Using daData As New OleDbDataAdapter(pSQL, pConn)
@@ -37,9 +38,8 @@ Partial Public Module mdlGProc
         End Using
         If Not pGetAll Then
             Dim iFirst As Integer = pPage * pPageSize
-            Dim iLast As Integer = If(pMaxRecords > 0, Math.Min(iFirst + pPageSize, pMaxRecords), iFirst + pPageSize) - 1
             For iRow As Integer = dtblData.Rows.Count - 1 To 0 Step -1
-                If iRow < iFirst OrElse iRow > iLast Then dtblData.Rows.RemoveAt(iRow)
+                If iRow < iFirst OrElse (pMaxRecords > 0 AndAlso iRow >= iFirst + pMaxRecords) Then dtblData.Rows.RemoveAt(iRow)
             Next
             dtblData.AcceptChanges()
         End If
@@ -84,7 +84,7 @@ Partial Public Module mdlGProc
     'A web user of this product: a WebUsers row whose Misc1 starts with the product code of the settings file
     Public Function gf_IsWebUser(ByVal pUserID As String, ByRef psValidate As String) As Boolean
         Dim lsProdCode As String = GlobalProc.BQDecrypt(ff_Setting("ProdCode"))
-        Dim lsMisc1 As String = gf_ExecuteQueryScalar("SELECT Misc1 FROM WebUsers WHERE EmployeeID = ?", Session("cnGlobal"), pUserID).ToString()
+        Dim lsMisc1 As String = gf_ExecuteQueryScalar("SELECT Misc1 FROM WebUsers WHERE EmployeeID = ?", Session("cnGlobal"), pUserID)
         If lsMisc1 = "" Then
             psValidate = "Status: Invalid User ID."
         ElseIf lsProdCode = "" OrElse Not lsMisc1.ToUpper().StartsWith(lsProdCode.ToUpper()) Then
@@ -97,7 +97,7 @@ Partial Public Module mdlGProc
 
     'The web password is kept encrypted in WebUsers; a valid one opens the user's session
     Public Function gf_IsValidBQPassword(ByVal pUserID As String, ByVal pPassword As String, ByRef psValidate As String) As Boolean
-        Dim lsPassword As String = gf_ExecuteQueryScalar("SELECT Password FROM WebUsers WHERE EmployeeID = ?", Session("cnGlobal"), pUserID).ToString()
+        Dim lsPassword As String = gf_ExecuteQueryScalar("SELECT Password FROM WebUsers WHERE EmployeeID = ?", Session("cnGlobal"), pUserID)
         If lsPassword = "" OrElse GlobalProc.BQDecrypt(lsPassword) <> pPassword Then
             psValidate = "Status: Invalid password."
             Return False
@@ -114,7 +114,7 @@ Partial Public Module mdlGProc
 
     'Security strings by type, per user ("1|0|1|...", an empty slot meaning allowed); "" when none is stored
     Public Function gf_GetSecuritySettings(ByVal pSecurityType As Integer, ByVal pUserID As String, ByVal pConn As OleDbConnection, ByVal pUserLevel As Boolean) As String
-        Return gf_ExecuteQueryScalar("SELECT SecuritySetting FROM SecuritySettings WHERE EmployeeID = ? AND SecurityType = ?", pConn, If(pUserLevel, pUserID, ""), pSecurityType).ToString()
+        Return gf_ExecuteQueryScalar("SELECT SecuritySetting FROM SecuritySettings WHERE EmployeeID = ? AND SecurityType = ?", pConn, If(pUserLevel, pUserID, ""), pSecurityType)
     End Function
 
     Public Sub gp_GetMainSecurity(ByVal pUserID As String)
@@ -246,7 +246,7 @@ Partial Public Module mdlGProc
 #Region "Settings"
     'A setting of the Settings table, for all users or (pPerUser) for the user key; the default when none is stored
     Public Function gf_GetSettings(ByVal pConn As OleDbConnection, ByVal pKey As String, ByVal pDefault As String, ByVal pPerUser As Boolean, ByVal pUserKey As String) As String
-        Dim lsValue As String = gf_ExecuteQueryScalar("SELECT SettingValue FROM Settings WHERE SettingName = ? AND ISNULL(UserKey, '') = ?", pConn, pKey, If(pPerUser, pUserKey, "")).ToString()
+        Dim lsValue As String = gf_ExecuteQueryScalar("SELECT SettingValue FROM Settings WHERE SettingName = ? AND ISNULL(UserKey, '') = ?", pConn, pKey, If(pPerUser, pUserKey, ""))
         Return If(lsValue = "", pDefault, lsValue)
     End Function
 #End Region
