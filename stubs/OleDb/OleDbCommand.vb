@@ -28,7 +28,7 @@ Namespace Global.System.Data.OleDb
             Sql.Dispose()
         End Sub
 
-        Private Function Prepared() As SqlClient.SqlCommand
+        Friend Function Prepared() As SqlClient.SqlCommand
             Dim sb As New Text.StringBuilder(), quote As Char = Nothing, n As Integer = 0
             For Each c As Char In CommandText
                 If quote <> Nothing Then

@@ -126,8 +126,11 @@ Namespace BQExpenseLog
         'Fill the entry from the database (pWhereClause: an extra condition)
         Public Function GetExpenseEntryDetails(ByVal pWhereClause As String) As Boolean
             Dim dtblEL As New DataTable
-            Using daEL As New OleDbDataAdapter("SELECT * FROM ExpenseLog WHERE ELID = '" & New Guid(ELID).ToString() & "'" & If(pWhereClause <> "", " AND (" & pWhereClause & ")", ""), _cnGlobal)
-                daEL.Fill(dtblEL)
+            Using cmdEntry As New OleDbCommand("SELECT * FROM ExpenseLog WHERE ELID = ?" & If(pWhereClause <> "", " AND (" & pWhereClause & ")", ""), _cnGlobal)
+                cmdEntry.Parameters.AddWithValue("?", New Guid(ELID))
+                Using daEL As New OleDbDataAdapter(cmdEntry)
+                    daEL.Fill(dtblEL)
+                End Using
             End Using
             If dtblEL.Rows.Count = 0 Then
                 ReturnMessage = "Expense entry not found."

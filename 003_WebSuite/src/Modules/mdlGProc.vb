@@ -30,10 +30,13 @@ Partial Public Module mdlGProc
     End Function
 
     'The rows from the start of a page (pages start at 0), at most pMaxRecords of them (0: no limit), or all rows,
-    'in a table named "WS"
-    Public Function gf_GetDataTable(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal pPage As Integer, ByVal pPageSize As Integer, ByVal pMaxRecords As Integer, ByVal pGetAll As Boolean) As DataTable
+    'in a table named "WS"; ? markers take pValues in order
+    Public Function gf_GetDataTable(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal pPage As Integer, ByVal pPageSize As Integer, ByVal pMaxRecords As Integer, ByVal pGetAll As Boolean, ByVal ParamArray pValues() As Object) As DataTable
         Dim dtblData As New DataTable("WS")
-        Using daData As New OleDbDataAdapter(pSQL, pConn)
+        Using cmdData As New OleDbCommand(pSQL, pConn), daData As New OleDbDataAdapter(cmdData)
+            For Each objValue As Object In pValues
+                cmdData.Parameters.AddWithValue("?", objValue)
+            Next
             daData.Fill(dtblData)
         End Using
         If Not pGetAll Then
