@@ -104,12 +104,7 @@ Namespace BQWebSuite_ProjectControl
         End Sub
 
         Private Function Execute(ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Integer
-            Using cmdData As New OleDbCommand(pSQL, GetConnection())
-                For Each objValue As Object In pValues
-                    cmdData.Parameters.AddWithValue("?", objValue)
-                Next
-                Return cmdData.ExecuteNonQuery()
-            End Using
+            Return ff_Execute(GetConnection(), pSQL, pValues)
         End Function
     End Class
 End Namespace

@@ -17,9 +17,7 @@ Partial Public Module mdlGProc
 
     'Runs a statement; the number of rows it touched, as text ("0" when none)
     Public Function gf_ExecuteQuery(ByVal pConn As OleDbConnection, ByVal pSQL As String) As String
-        Using cmdData As New OleDbCommand(pSQL, pConn)
-            Return CStr(cmdData.ExecuteNonQuery())
-        End Using
+        Return CStr(ff_Execute(pConn, pSQL))
     End Function
 
     'A value written as a literal of an INSERT statement: GUID, Date (US form), Number or String; NULL when empty

@@ -61,12 +61,13 @@ Partial Public Module mdlGProc
 
     'Removes the approval workflow rows of a deleted time or expense entry (all of them, or only those not yet acted on)
     Public Function gf_DeleteFromWorkFlow(ByVal pRecordID As String, ByVal pAllSteps As Boolean, ByVal pTransaction As Object, ByVal pSrvcType As BQENUMS.BQWS_SrvcTypes) As Boolean
-        ff_Execute("DELETE FROM WorkFlow WHERE RecordID = ? AND SrvcType = ?" & If(pAllSteps, "", " AND ISNULL(ApprovalStatus, 0) = 0"), pRecordID, CInt(pSrvcType))
+        ff_Execute(Session("cnGlobal"), "DELETE FROM WorkFlow WHERE RecordID = ? AND SrvcType = ?" & If(pAllSteps, "", " AND ISNULL(ApprovalStatus, 0) = 0"), pRecordID, CInt(pSrvcType))
         Return True
     End Function
 
-    Private Function ff_Execute(ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Integer
-        Using cmdData As New OleDbCommand(pSQL, Session("cnGlobal"))
+    'Runs a statement; ? markers take pValues in order
+    Friend Function ff_Execute(ByVal pConn As OleDbConnection, ByVal pSQL As String, ByVal ParamArray pValues() As Object) As Integer
+        Using cmdData As New OleDbCommand(pSQL, pConn)
             For Each objValue As Object In pValues
                 cmdData.Parameters.AddWithValue("?", objValue)
             Next
@@ -168,7 +169,7 @@ Partial Public Module mdlGProc
     'LOGON / LOGOFF rows of the user log; a failure leaves its message in Session("gsMessage")
     Public Function gf_UserLog(ByVal pUserID As String, ByVal pAction As String) As Boolean
         Try
-            ff_Execute("INSERT INTO UserLog (UserID, Action, LogDate, IPAddress) VALUES (?, ?, ?, ?)", pUserID, pAction, Now, Session("gs_ClientIPAddress") & "")
+            ff_Execute(Session("cnGlobal"), "INSERT INTO UserLog (UserID, Action, LogDate, IPAddress) VALUES (?, ?, ?, ?)", pUserID, pAction, Now, Session("gs_ClientIPAddress") & "")
             Return True
         Catch ex As Exception
             Session("gsMessage") = "Status: " & ex.Message
