@@ -86,4 +86,6 @@ nginx -c "$RUN/nginx.conf" -p "$RUN" >"$RUN/nginx.log" 2>&1 &
 echo $! >>"$RUN/pids"
 
 wait_port "$SQL_PORT"; wait_port "$HOST_PORT"; wait_port "$FCGI_PORT"; wait_port "$WEB_PORT"
+# Mono's WCF can lose a request that comes while the service first opens: one request opens it before any client.
+exec 3<>/dev/tcp/127.0.0.1/$WEB_PORT && printf 'GET /BQOWS/BQOService.svc/ HTTP/1.0\r\n\r\n' >&3 && cat <&3 >/dev/null; exec 3<&-
 echo "Started: http://127.0.0.1:$WEB_PORT/ (service: /BQOWS/BQOService.svc/), SQL Server stand-in 127.0.0.1:$SQL_PORT"

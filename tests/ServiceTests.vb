@@ -59,7 +59,7 @@ Public Class ServiceTests
         Assert.Equal("Status: Invalid User ID.", [Get]("ValidateUser", "uid=EMP2&pwd=demo&baseurl=x&datafileID=")("StatusMessage"))
         Dim wrong = [Get]("ValidateUser", "uid=EMP1&pwd=nope&baseurl=x&datafileID=")
         Assert.Null(wrong("EmployeeID"))
-        Assert.NotEqual("Successful", wrong("StatusMessage"))
+        Assert.Equal("Status: Invalid password.", wrong("StatusMessage"))
     End Sub
 
     <Fact>
@@ -87,6 +87,13 @@ Public Class ServiceTests
         Dim rows = List(op, Token())
         Assert.Equal(expected, rows(0)(key))
         Assert.Equal("Collection Retrieved Successfully", rows(0)("Message"))
+    End Sub
+
+    <Fact>
+    Public Sub Lists_TakeAWhereClauseThatHoldsAnEqualsSign()
+        Dim t = Token()
+        Assert.Equal("P100", [Get]("GetProjectList", "tokenid=" & t & "&empid=EMP1&lastupdated=&pwhereclause=ClientID%3D%27ACME%27")(0)("ProjID"))
+        Assert.Equal("No Records Found", [Get]("GetProjectList", "tokenid=" & t & "&empid=EMP1&lastupdated=&pwhereclause=ClientID%3D%27NONE%27")(0)("Message"))
     End Sub
 
     <Fact>

@@ -125,6 +125,8 @@ Public Class BQOService
 
           lUser.StatusMessage = "Successful"
 
+        Else
+          lUser.StatusMessage = lUserName
         End If
 
       Else
@@ -181,6 +183,11 @@ Public Class BQOService
 
   End Function
 
+  ' The where clause as the client sent it: Mono's UriTemplate matching cuts a query value at its first "=".
+  Private Function QueryWhereClause() As String
+    Return HttpUtility.ParseQueryString(WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.Query)("pwhereclause")
+  End Function
+
   Private Function GetEmpID(ByVal strEmail As String, ByVal objConn As SqlClient.SqlConnection) As String
     Dim strReturn As String = String.Empty
     Dim LSQL As String = String.Empty
@@ -229,7 +236,7 @@ Public Class BQOService
     End Try
 
     If (Conn.State() = 1) Then
-      dt = Activity.GetActivity(Conn, pEmployeeID, pLastUpdated, pWhereClause)
+      dt = Activity.GetActivity(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objAData = New ActivityData()
@@ -275,7 +282,7 @@ Public Class BQOService
     End Try
 
     If (Conn.State() = 1) Then
-      dt = Expense.GetExpense(Conn, pEmployeeID, pLastUpdated, pWhereClause)
+      dt = Expense.GetExpense(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objEData = New ExpenseData()
@@ -319,7 +326,7 @@ Public Class BQOService
     End Try
 
     If (Conn.State() = 1) Then
-      dt = Project.GetProject(Conn, pEmployeeID, pLastUpdated, pWhereClause)
+      dt = Project.GetProject(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objProjData = New ProjectData()
@@ -364,7 +371,7 @@ Public Class BQOService
     End Try
 
     If (Conn.State() = 1) Then
-      dt = Employee.GetEmployee(Conn, pEmployeeID, pLastUpdated, pWhereClause)
+      dt = Employee.GetEmployee(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objEmpData = New EmployeeData()
@@ -408,7 +415,7 @@ Public Class BQOService
     End Try
 
     If (Conn.State() = 1) Then
-      dt = TimeEntry.GetTimeEntry(Conn, pEmployeeID, pLastUpdated, pWhereClause)
+      dt = TimeEntry.GetTimeEntry(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objTEData = New TimeEntryData()
@@ -460,7 +467,7 @@ Public Class BQOService
     End Try
 
     If (Conn.State() = 1) Then
-      dt = ExpenseLog.GetExpenseLog(Conn, pEmployeeID, pLastUpdated, pWhereClause)
+      dt = ExpenseLog.GetExpenseLog(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objELData = New ExpenseLogData()

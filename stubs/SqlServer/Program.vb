@@ -104,7 +104,6 @@ Module Program
                         Case &H1 : Batch(w, msg)
                         Case &H3 : Rpc(w, msg)
                         Case &H6 : w.Done(&H20, 0, 0, &HFD)
-                        Case &HE : TransactionRequest(w, msg)
                         Case Else
                             w.ErrorToken(50000, "Request type " & type & " is not served by the stand-in")
                             w.Done(2, 0, 0, &HFD)
@@ -143,18 +142,6 @@ Module Program
     End Sub
 
     ' ---- requests ----
-    ' Transaction manager requests (a connection enlisting in a System.Transactions transaction): begin, commit
-    ' and rollback are answered with their transaction descriptor; the stand-in keeps no transactions of its own.
-    Private Sub TransactionRequest(ByVal w As TdsWriter, ByVal msg As Byte())
-        Dim descriptor() As Byte = BitConverter.GetBytes(1L)
-        Select Case BitConverter.ToUInt16(msg, SkipHeaders(msg))
-            Case 5 : w.B(&HE3) : w.UInt16(3 + 8) : w.B(8) : w.B(8) : w.Bytes(descriptor) : w.B(0)
-            Case 7, 8
-                w.B(&HE3) : w.UInt16(3 + 8) : w.B(If(msg(SkipHeaders(msg)) = 7, CByte(9), CByte(10))) : w.B(0) : w.B(8) : w.Bytes(descriptor)
-        End Select
-        w.Done(0, 0, 0, &HFD)
-    End Sub
-
     Private Function SkipHeaders(ByVal msg As Byte()) As Integer
         If msg.Length < 4 Then Return 0
         Dim total = BitConverter.ToInt32(msg, 0)
