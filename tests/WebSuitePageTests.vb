@@ -30,6 +30,12 @@ Public Class WebSuitePageTests
                 "INSERT INTO VendorBill (VendorBillID, BillNumber, VendorID, BillDate) VALUES (" & Id(41) & ", 'VB-1', 'V1', '2026-02-10');" &
                 "INSERT INTO TimeEntry (TEID, ProjectID, TEHours, TEBillRate, TETax1, TETax2, TETax3, VendorBillID) VALUES (" & Id(51) & ", 'P1', 10, 50, 8, 0, 0, " & Id(41) & ");" &
                 "INSERT INTO ExpenseLog (ELID, ProjectID, ELChgAmt, VendorBillID) VALUES (" & Id(52) & ", 'P1', 60, " & Id(41) & ");")
+        ' Project P3: invoices 1001-1007 of 100 and payments of 10 on 1001-1005 (12 rows, 650); eleven more received
+        ' units and vendor bills, which sort before P1's.
+        db.Exec(String.Concat(Enumerable.Range(1, 11).Select(Function(n) If(n <= 7, "INSERT INTO TransactionTable (TransactionID, ProjectID, InvoiceDate, TransactionInvNum, TransactionInvBillAmt) VALUES (" & Id(90 + n) & ", 'P3', '2026-03-01', " & (1000 + n) & ", 100);", "") &
+                If(n <= 5, "INSERT INTO Payment (PayID, PayDate, PayMethod) VALUES (" & Id(80 + n) & ", '2026-03-10', '1');INSERT INTO TransactionTable (TransactionID, ProjectID, InvoiceDate, TransactionInvNum, PayID, TransactionPayAmtApplied) VALUES (" & Id(100 + n) & ", 'P3', '2026-03-01', " & (1000 + n) & ", " & Id(80 + n) & ", 10);", "") &
+                "INSERT INTO PurchaseOrderReceived (PODetailID, UnitsReceived) VALUES (" & Id(n) & ", 1);INSERT INTO VendorBill (VendorBillID, BillNumber, VendorID) VALUES (" & Id(n) & ", 'VB-P3-" & n & "', 'V2');" &
+                "INSERT INTO ExpenseLog (ELID, ProjectID, ELChgAmt, VendorBillID) VALUES (" & Id(60 + n) & ", 'P3', 1, " & Id(n) & ");")))
         For Each f In {"Standard/Classic.rpc", "Standard/Classic.jpg", "Standard/Modern.rpc", "Custom/Blue.rpc"}
             Directory.CreateDirectory(Path.GetDirectoryName(Path.Combine(db.RunFolder, "site", "Invoices", f)))
             File.WriteAllText(Path.Combine(db.RunFolder, "site", "Invoices", f), "")
@@ -71,12 +77,18 @@ Public Class WebSuitePageTests
         web.PostFile(New NameValueCollection From {{"cmdAttach", "Attach"}}, "myFile", fileName, "text of " & fileName)
     End Sub
 
+    ' The invoice numbers of the P3 history rows shown.
+    Private Shared Function Invoices(ByVal html As String) As String
+        Return String.Join(",", Regex.Matches(html, "<td>(10\d\d)</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct())
+    End Function
+
     <Fact>
     Public Sub ProjectHistory_ListsInvoicesWithTheirTotal_PurchaseOrderStatus_VendorBillSums()
         Dim web = Session("/Mobile/ProjectHistory.aspx", "&ProjectID=P1&ProjectName=Alpha")
         For Each t In {"Invoice", "Payment", "Credit", "Debit", "Writeoff"}
             Assert.Matches("<td>[ .]*" & t & "</td>", web.Html)
         Next
+        Assert.Matches("<tr style=""background-color:AliceBlue;"">\s*<td> Invoice</td>", web.Html)
         Assert.DoesNotContain("<td>777</td>", web.Html)
         Assert.EndsWith("425.00", web.Text("lblTotAmt"))
         web.Choose("rblProjectHistory", "Purchase Order")
@@ -86,6 +98,27 @@ Public Class WebSuitePageTests
         web.Choose("rblProjectHistory", "Vendor Bill")
         Assert.Contains("<td>600</td>", Row(web.Html, "VB-1"))
         Assert.EndsWith("600.00", web.Text("lblTotAmt"))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectHistory_PagesFollowOneOrder_TheTotalIsThatOfTheRowsShown()
+        Dim web = Session("/Mobile/ProjectHistory.aspx", "&ProjectID=P3&ProjectName=Gamma")
+        Assert.Equal("1001,1002,1003,1004,1005", Invoices(web.Html))
+        Assert.EndsWith("450.00", web.Text("lblTotAmt"))
+        web.Click("&gt;")
+        Assert.Equal("1006,1007", Invoices(web.Html))
+        Assert.EndsWith("200.00", web.Text("lblTotAmt"))
+        web.Choose("ddRows", "25")
+        Assert.EndsWith("650.00", web.Text("lblTotAmt"))
+    End Sub
+
+    <Fact>
+    Public Sub ProjectHistory_SecondSortClickReversesTheOrder()
+        Dim web = Session("/Mobile/ProjectHistory.aspx", "&ProjectID=P3&ProjectName=Gamma")
+        web.Click("Amount")
+        Dim paymentsFirst = web.Html.IndexOf(">-10.00<") < web.Html.IndexOf(">100.00<")
+        web.Click("Amount")
+        Assert.NotEqual(paymentsFirst, web.Html.IndexOf(">-10.00<") < web.Html.IndexOf(">100.00<"))
     End Sub
 
     <Fact>
@@ -130,6 +163,21 @@ Public Class WebSuitePageTests
         Assert.Contains("cannot be attached", web.Html)
         Assert.False(File.Exists(Path.Combine(LinkedFiles, "README")))
         Assert.Equal(1, Count("LinkedFiles WHERE LinkedRecordID = '" & teid & "'"))
+    End Sub
+
+    <Fact>
+    Public Sub Upload_FlagsTheLinkedPurchaseOrder()
+        Dim page = "/FileAttach/UploadFile.aspx?ID=00000000-0000-0000-0000-000000000021&Type=8"
+        Upload(Session(page), page, "quote.txt")
+        Assert.Equal(-1, CInt(db.Exec("SELECT HasLinkedFiles FROM PurchaseOrder WHERE POID = " & Id(21))))
+    End Sub
+
+    <Fact>
+    Public Sub InvoiceTemplate_TheFolderIconShowsTheFolderTemplates()
+        Dim web = Session("/Billing/InvoiceTemplate.aspx?pInvoiceFolder=&pInvoiceFile=&pTextBox=txtTemplate")
+        Dim expand = Regex.Match(web.Html, "__doPostBack\(&#39;tv&#39;,&#39;(ec\|[^&]+)&#39;\)""><img alt=""Expand Custom""").Groups(1).Value
+        web.Post(New NameValueCollection From {{"__EVENTTARGET", "tv"}, {"__EVENTARGUMENT", expand}})
+        Assert.Contains(">Blue.rpc<", web.Html)
     End Sub
 
     <Fact>

@@ -24,13 +24,13 @@ Public Class WebSuiteTimeEntryTests
         End If
     End Sub
 
-    ' Chooses the project, then saves the form with these hours.
-    Private Shared Sub Save(ByVal web As WebSession, ByVal hours As String)
+    ' Chooses the project, then saves the form with these hours (on this day and month, or today).
+    Private Shared Sub Save(ByVal web As WebSession, ByVal hours As String, Optional ByVal day As String = Nothing, Optional ByVal month As String = Nothing)
         Dim project = Regex.Match(web.Html, "value=""(P1 \|\. [^""]*)""").Groups(1).Value
         web.Choose("ddProjID", project)
         Dim activity = Regex.Match(web.Html, "value=""(DESIGN \|\. [^""]*)""").Groups(1).Value
-        web.Post(New NameValueCollection From {{"ddProjID", project}, {"ddActID", activity}, {"ddMonth", Date.Today.ToString("MMM", Globalization.CultureInfo.InvariantCulture)},
-                                                {"ddDay", Date.Today.Day.ToString()}, {"ddYear", Date.Today.Year.ToString()}, {"txtHours", hours}, {"txtDescription", "Mock-ups"},
+        web.Post(New NameValueCollection From {{"ddProjID", project}, {"ddActID", activity}, {"ddMonth", If(month, Date.Today.ToString("MMM", Globalization.CultureInfo.InvariantCulture))},
+                                                {"ddDay", If(day, Date.Today.Day.ToString())}, {"ddYear", Date.Today.Year.ToString()}, {"txtHours", hours}, {"txtDescription", "Mock-ups"},
                                                 {"chkBillable", "on"}, {"cmdSave", "Save"}})
     End Sub
 
@@ -50,6 +50,17 @@ Public Class WebSuiteTimeEntryTests
         Save(web, "4")
         Assert.Equal("/Mobile/mTimeViewer.aspx", web.Url)
         Assert.Equal(1, db.Exec("SELECT COUNT(*) FROM TimeEntry WHERE EmployeeID = 'EMP1' AND TEHours = 4"))
+    End Sub
+
+    <Fact>
+    Public Sub Save_RefusesHoursThatAreNoNumberAndADateThatDoesNotExist()
+        Dim web As New WebSession(db)
+        web.Login("EMP1", "demo")
+        web.Get("/Mobile/mAddEditTE.aspx")
+        Save(web, "1.2.3")
+        Assert.Equal("Please enter the hours as a number.", web.Text("lblMessage"))
+        Save(web, "1", "31", "Feb")
+        Assert.Equal("Please choose a date that exists.", web.Text("lblMessage"))
     End Sub
 
     <Fact>

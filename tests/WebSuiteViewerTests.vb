@@ -68,6 +68,19 @@ Public Class WebSuiteViewerTests
     End Sub
 
     <Fact>
+    Public Sub Viewers_PagerCountsOnlyTheFilteredEntries()
+        db.Exec("INSERT INTO WebUsers (EmployeeID, Misc1, Password) VALUES ('EMP4', 'WS', '" & Encryption.EncryptData("demo") & "');" &
+                String.Concat(Enumerable.Range(1, 11).Select(Function(n) "INSERT INTO TimeEntry (TEID, EmployeeID, TEDate, TEPosted) VALUES ('" & Guid.NewGuid().ToString() & "', 'EMP4', '" & Today & "', " & If(n = 1, -1, 0) & ");" &
+                    "INSERT INTO ExpenseLog (ELID, EmployeeID, ELDate, ELPosted) VALUES ('" & Guid.NewGuid().ToString() & "', 'EMP4', '" & Today & "', " & If(n = 1, -1, 0) & ");")))
+        For Each page In {"mTimeViewer.aspx", "mExpViewer.aspx"}
+            Dim web = Session("EMP4", page)
+            Assert.Contains("&gt;</a>", web.Html)
+            web.Choose("ddApplyFilters", "Approved")
+            Assert.DoesNotContain("&gt;</a>", web.Html)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub Delete_YesRemovesTheEntryAndItsWorkflowNoKeepsIt()
         Dim teid = Guid.NewGuid().ToString(), elid = Guid.NewGuid().ToString()
         db.Exec("INSERT INTO TimeEntry (TEID, EmployeeID, TEDate, TEDescription) VALUES ('" & teid & "', 'EMP1', '1999-01-01', 'te-gone');" &

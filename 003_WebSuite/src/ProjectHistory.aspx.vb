@@ -250,7 +250,9 @@ Partial Public Class ProjectHistory
             ls_sql += "TransactionTable.PayID AS TranID "
             ls_sql += "FROM TransactionTable LEFT JOIN Payment ON TransactionTable.PayID = Payment.PayID "
             ls_sql += "WHERE (TransactionTable.PayID IS NOT NULL) "
-            ls_sql += "AND (TransactionTable.ProjectID = '" & ls_ProjID & "') AND (Payment.PayMethod='4');"
+            ls_sql += "AND (TransactionTable.ProjectID = '" & ls_ProjID & "') AND (Payment.PayMethod='4') "
+            ' Ordered as the view sorts it, so that each page is cut from the same order.
+            ls_sql += "ORDER BY Invoice, TranDate, TranType;"
 
 
             lt_tbl = Nothing
@@ -272,7 +274,7 @@ Partial Public Class ProjectHistory
                 ldv_view.Sort = "Invoice, TranDate"
                 If fs_sortField <> "" Then
                     If fb_toggle Then
-                        ldv_view.Sort = fs_sortField
+                        ldv_view.Sort = fs_sortField & " DESC"
                     Else
                         ldv_view.Sort = fs_sortField
                     End If
@@ -281,7 +283,8 @@ Partial Public Class ProjectHistory
                 End If
 
                 ' DataBind raises ItemDataBound for each row, which adds each amount into Session
-                ' TotAmt.
+                ' TotAmt, so the total starts again with the rows bound here.
+                Session.Item("TotAmt") = 0
                 grdProjectHistory.DataSource = ldv_view
                 grdProjectHistory.DataBind()
 
@@ -306,7 +309,7 @@ Partial Public Class ProjectHistory
     End Sub
 
     Protected Sub grdProjectHistory_ItemDataBound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs) Handles grdProjectHistory.ItemDataBound
-        If e.Item.Cells(0).Text = "Invoice" Then
+        If e.Item.Cells(0).Text = " Invoice" Then
             e.Item.BackColor = Drawing.Color.AliceBlue
         End If
 
@@ -327,10 +330,9 @@ Partial Public Class ProjectHistory
                     ' back to 0 on the next request.
                     If fi_SortVisited = 0 Then
                         If tableNameStr = "WS" Then
-                            ' TotAmt is cleared only on first load and when the radio selection
-                            ' changes, so paging and page-size changes keep adding the amounts of
-                            ' each page bound. Cells(3) is read as the amount, the fourth column
-                            ' of the history query.
+                            ' TotAmt is cleared before each bind, so it adds the amounts of the
+                            ' rows shown. Cells(3) is read as the amount, the fourth column of the
+                            ' history query.
                             Session.Item("TotAmt") += CDbl(e.Item.Cells(3).Text)
                             ' Example: TotAmt 1234.5 with Decimal_Places 2 shows "Total:
                             ' $1,234.50" under an en-US culture.
@@ -412,7 +414,7 @@ Partial Public Class ProjectHistory
                 ldv_view.Sort = "PO Number, PO Date"
                 If fs_sortField <> "" Then
                     If fb_toggle Then
-                        ldv_view.Sort = fs_sortField
+                        ldv_view.Sort = fs_sortField & " DESC"
                     Else
                         ldv_view.Sort = fs_sortField
                     End If
@@ -447,7 +449,7 @@ Partial Public Class ProjectHistory
                 ldv_view.Sort = "Bill Number, Bill Date"
                 If fs_sortField <> "" Then
                     If fb_toggle Then
-                        ldv_view.Sort = fs_sortField
+                        ldv_view.Sort = fs_sortField & " DESC"
                     Else
                         ldv_view.Sort = fs_sortField
                     End If
@@ -518,7 +520,7 @@ Partial Public Class ProjectHistory
         ls_sql = "SELECT  PODetailID, SUM(UnitsReceived) AS UR FROM PurchaseOrderReceived GROUP BY PODetailID;"
 
         ldt_PODetailReceived.TableName = "PurchaseOrderReceived"
-        ldt_PODetailReceived = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, False)
+        ldt_PODetailReceived = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, True)
 
         '20100225 - added false because SQL table names case sensitive YES while others values are NO and field names were getting set as upper case
         _dsVendorBillsAndPruchaseOrder.CaseSensitive = False
@@ -637,7 +639,7 @@ Partial Public Class ProjectHistory
         ls_sql = ls_sql & "AS TransactionID, MAX(ExpenseLog.ELBilled) AS TEBillStatus, SUM(ExpenseLog.ELChgAmt) AS Amount "
         ls_sql = ls_sql & "FROM VendorBill, ExpenseLog WHERE VendorBill.VendorBillID = ExpenseLog.VendorBillID GROUP BY ProjectID, VendorBill.BillNumber"
 
-        ldt_temp = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, False)
+        ldt_temp = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, True)
         'Now create a datatable to conatin records and total amount of bills based on tmesheets and expense logs
         ldt_VendorBills = New DataTable("VendorBills")
         ldt_VendorBills.Columns.Add("Bill Number", GetType(System.String))

@@ -129,7 +129,7 @@ Partial Class FileAttach_UploadFile
                                         Case 7 ' Vendor
                                             fp_UpdateHasLinkedFiles("VendorBill", "VendorBillID", "String")
                                         Case 8 ' PurchaseOrder
-                                            fp_UpdateHasLinkedFiles("PurchasePrder", "POID", "String")
+                                            fp_UpdateHasLinkedFiles("PurchaseOrder", "POID", "String")
                                         Case 9 ' Receipt
                                             fp_UpdateHasLinkedFiles("TransactionTable", "TransactionID", "String")
                                         Case 10 ' Payment

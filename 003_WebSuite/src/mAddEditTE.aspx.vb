@@ -125,12 +125,22 @@ Public Class mAddEditTE
             If lsTE.Approved AndAlso Session("gi_TEAllowPostedEdit") = False Then Return "An approved time entry cannot be updated."
         End If
 
-        Dim decHours As Decimal = mdlGProc.gf_ConvertUSNumToGlobalDecimal(If(txtHours.Text.Trim() = "", "0", txtHours.Text.Trim()))
+        Dim decHours As Decimal
+        Try
+            decHours = mdlGProc.gf_ConvertUSNumToGlobalDecimal(If(txtHours.Text.Trim() = "", "0", txtHours.Text.Trim()))
+        Catch ex As Exception
+            Return "Please enter the hours as a number."
+        End Try
         If decHours = 0 AndAlso mdlGProc.gf_GetSettings(cnGlobal, "FRMTIMECARD_ALLOW_ZEROHOUR_ENTRY", "1", False, "") = "0" Then Return "Time entries of zero hours are not allowed."
         If decHours < 0 AndAlso Session("AllowNegTE") = False Then Return "Time entries of negative hours are not allowed."
 
         'The date limits of the time card, unless the user may adjust dates beyond them
-        Dim dEntryDate As Date = CDate(mdlGProc.gf_ConvertDateToString(ddDay.SelectedValue, ddMonth.SelectedValue, ddYear.SelectedValue))
+        Dim dEntryDate As Date
+        Try
+            dEntryDate = CDate(mdlGProc.gf_ConvertDateToString(ddDay.SelectedValue, ddMonth.SelectedValue, ddYear.SelectedValue))
+        Catch ex As ArgumentOutOfRangeException
+            Return "Please choose a date that exists."
+        End Try
         Dim iDays As Long = DateDiff(DateInterval.Day, dEntryDate, Date.Today)
         If Session("giTEAdjustDateBeyondSystemSettings") = False Then
             If iDays > CInt(mdlGProc.gf_GetSettings(cnGlobal, "FRMTIMECARD_TEDATELIMIT", "365", False, "")) Then Return "Your security settings restrict you from recording a time entry that old."

@@ -47,7 +47,7 @@ Partial Class Mobile_mExpViewer
 
         ''get record count
         strSQL = "SELECT COUNT(*)FROM ExpenseLog "
-        strSQL = strSQL & "WHERE " & strDateFilter & " AND (EmployeeID = '" & Replace(DirectCast(Session("gs_UserID"), String), "'", "''") & "');"
+        strSQL = strSQL & "WHERE " & strDateFilter & " AND (EmployeeID = '" & Replace(DirectCast(Session("gs_UserID"), String), "'", "''") & "')" & fp_ApplyApprovalFilters() & ";"
         iTotalRecordCount = gf_ExecuteQueryScalar(strSQL, Session("cnGlobal"))
         gridEL.VirtualItemCount = iTotalRecordCount
 

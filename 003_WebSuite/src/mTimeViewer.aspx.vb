@@ -77,7 +77,7 @@ Partial Class Mobile_mTimeViewer
         ' The user ID's single quotes are doubled so it stays inside the SQL string literal.
         strSQL = "SELECT COUNT(*)" & _
                             "FROM TimeEntry " & _
-                            "WHERE " & strDateFilter & " AND (EmployeeID = '" & Replace(CStr(Session("gs_UserID")), "'", "''") & "');"
+                            "WHERE " & strDateFilter & " AND (EmployeeID = '" & Replace(CStr(Session("gs_UserID")), "'", "''") & "')" & fp_ApplyApprovalFilters() & ";"
 
 
         iCount = gf_ExecuteQueryScalar(strSQL, Session("cnGlobal"))

@@ -12,7 +12,7 @@
     </asp:Panel>
     <div id="pnlHide" runat="server">
       <div id="DivleftTree" runat="server">
-        <asp:Panel ID="pnlTreeView" runat="server"><asp:TreeView ID="tv" runat="server" /></asp:Panel>
+        <asp:Panel ID="pnlTreeView" runat="server"><asp:TreeView ID="tv" runat="server" PopulateNodesFromClient="false" /></asp:Panel>
       </div>
       <div id="DivRightPanel" runat="server">
         <asp:Panel ID="pnlImagePanel" runat="server"><asp:ImageButton ID="ImageButton1" runat="server" AlternateText="Preview" /></asp:Panel>

@@ -182,7 +182,8 @@ CREATE TABLE PurchaseOrder (
     PONumber nvarchar(50) NULL,
     VendorID nvarchar(50) NULL,
     ClientID nvarchar(50) NULL,
-    PODate datetime NULL
+    PODate datetime NULL,
+    HasLinkedFiles smallint NULL
 );
 
 CREATE TABLE PurchaseOrderDetail (
