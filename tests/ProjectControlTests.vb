@@ -118,7 +118,7 @@ Public Class ProjectControlTests
                 "INSERT INTO ProjectControl (ProjectID, ControlID, ControlType, Billable) VALUES ('P2', 'A3', 2, -1);" &
                 "INSERT INTO ProjectControl (ProjectID, ControlID, ControlType, Billable) VALUES ('P2', 'X2', 3, -1);")
         Dim bl = Control("Project", "P2", "")
-        bl.SaveProjectControl(Grid({"E1", True, False, "Reviewer"}, {"E2", False, False, ""}, {"V1", False, False, ""}), BQWS_ProjectControlType.Employee)
+        Assert.True(bl.SaveProjectControl(Grid({"E1", True, False, "Reviewer"}, {"E2", False, False, ""}, {"V1", False, False, ""}), BQWS_ProjectControlType.Employee))
         bl.SaveProjectControl(Grid({"A1", True, True, ""}, {"A2", False, True, ""}, {"A3", False, False, ""}), BQWS_ProjectControlType.Activity)
         bl.SaveProjectControl(Grid({"X1", True, False, ""}, {"X2", True, True, ""}), BQWS_ProjectControlType.Expense)
 
@@ -134,12 +134,21 @@ Public Class ProjectControlTests
                 "INSERT INTO EmployeeControl (EmployeeID, ControlID, ControlType, Billable) VALUES ('E2', 'A1', 2, 0);" &
                 "INSERT INTO EmployeeControl (EmployeeID, ControlID, ControlType, Billable) VALUES ('E2', 'A2', 2, -1);")
         Dim bl = Control("Employee", "", "E2")
-        bl.SaveEmployeeControl(Grid({"P1", True, False, ""}, {"P2", False, False, ""}), BQWS_EmployeeControlType.Project)
+        Assert.True(bl.SaveEmployeeControl(Grid({"P1", True, False, ""}, {"P2", False, False, ""}), BQWS_EmployeeControlType.Project))
         bl.SaveEmployeeControl(Grid({"A1", True, True, ""}, {"A2", False, False, ""}), BQWS_EmployeeControlType.Activity)
         bl.SaveEmployeeControl(Grid({"X1", True, False, ""}, {"X2", True, True, ""}), BQWS_EmployeeControlType.Expense)
 
         Assert.Equal("P1:-1", Rows(bl, BQWS_FillGridAS.Project, "IsAssigned", assigned:=True))
         Assert.Equal("A1:-1", Rows(bl, BQWS_FillGridAS.Activity, "ControlBillable", assigned:=True))
         Assert.Equal("X1:0,X2:-1", Rows(bl, BQWS_FillGridAS.Expense, "ControlBillable", assigned:=True))
+    End Sub
+
+    <Fact>
+    Public Sub SaveEmployeeControl_OnALaterPage_RemovesTheUntickedStoredItem()
+        db.Exec("INSERT INTO EmployeeControl (EmployeeID, ControlID, ControlType) VALUES ('K01', 'P1', 1), ('K01', 'P2', 1);")
+        Dim bl = Control("Employee", "", "K01")
+        bl.GetAllRows = False : bl.PageSize = 2 : bl.CurrentPage = 1
+        bl.SaveEmployeeControl(Grid({"P2", False, False, ""}), BQWS_EmployeeControlType.Project)
+        Assert.Equal(0, db.Exec("SELECT COUNT(*) FROM EmployeeControl WHERE EmployeeID = 'K01' AND ControlID = 'P2'"))
     End Sub
 End Class

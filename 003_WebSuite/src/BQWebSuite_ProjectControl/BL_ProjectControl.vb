@@ -144,10 +144,13 @@ Namespace BQWebSuite_ProjectControl
                 ' Only the employee path reads the classification slot, and the activity and
                 ' expense paths read the billable slot. Any other ControlType saves nothing.
                 SaveEmployeeIntoProjectControl(strAssignedEmp, strUnAssignedEmp)
+                IsSaved = True
             ElseIf ControlType = BQWS_ProjectControlType.Activity Then
                 SaveActivitiesIntoProjectControl(strAssignedEmp, strUnAssignedEmp)
+                IsSaved = True
             ElseIf ControlType = BQWS_ProjectControlType.Expense Then
                 SaveExpensesIntoProjectControl(strAssignedEmp, strUnAssignedEmp)
+                IsSaved = True
             End If
 
             Return IsSaved
@@ -187,10 +190,13 @@ Namespace BQWebSuite_ProjectControl
             '---------------------------- Insert queries -----------------------------------------
             If ControlType = BQWS_EmployeeControlType.Project Then
                 SaveProjectIntoEmployeeControl(strAssignedEmp, strUnAssignedEmp)
+                IsSaved = True
             ElseIf ControlType = BQWS_EmployeeControlType.Activity Then
                 SaveActivitiesIntoEmployeeControl(strAssignedEmp, strUnAssignedEmp)
+                IsSaved = True
             ElseIf ControlType = BQWS_EmployeeControlType.Expense Then
                 SaveExpensesIntoEmployeeControl(strAssignedEmp, strUnAssignedEmp)
+                IsSaved = True
             End If
 
             Return IsSaved
@@ -517,7 +523,7 @@ Namespace BQWebSuite_ProjectControl
             ReDim strItemToRemove(UnAssignedEmp.Length - 1)
             ' In ProjectControl, ControlType 1 rows are employees, 2 activities and 3 expenses, as
             ' used throughout this class.
-            dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=1 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, GetAllRows)
+            dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=1 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, True)
 
             For Each dr In dtItemToRemove.Rows
                 For xRow = 0 To UnAssignedEmp.Length - 1
@@ -592,7 +598,7 @@ Namespace BQWebSuite_ProjectControl
             Dim xItemCount As Integer
             ReDim strItemToRemove(UnAssignedEmp.Length - 1)
             ' In EmployeeControl, ControlType 1 rows are projects, 2 activities and 3 expenses.
-            dtItemToRemove = Me._obj_DL_EmpCtrl.GetDataTable(GetConnection(), "SELECT * FROM EmployeeControl WHERE (ControlType=1 AND EmployeeID='" & SqlText(Me._EmployeeID) & "')", CurrentPage, PageSize, GetAllRows)
+            dtItemToRemove = Me._obj_DL_EmpCtrl.GetDataTable(GetConnection(), "SELECT * FROM EmployeeControl WHERE (ControlType=1 AND EmployeeID='" & SqlText(Me._EmployeeID) & "')", CurrentPage, PageSize, True)
 
             For Each dr In dtItemToRemove.Rows
                 For xRow = 0 To UnAssignedEmp.Length - 1
@@ -648,7 +654,7 @@ Namespace BQWebSuite_ProjectControl
             Dim dr As DataRow
             Dim xRow As Integer
             Dim xItemCount As Integer
-            dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=2 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, GetAllRows)
+            dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=2 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, True)
             ' Unlike the other save routines, any failure here is dropped and not rethrown. Rows
             ' already deleted or inserted before it stay as they are. The other routines let
             ' exceptions reach the caller.
@@ -713,7 +719,7 @@ Namespace BQWebSuite_ProjectControl
             Dim dr As DataRow
             Dim xRow As Integer
             Dim xItemCount As Integer
-            dtItemToRemove = Me._obj_DL_EmpCtrl.GetDataTable(GetConnection(), "SELECT * FROM EmployeeControl WHERE (ControlType=2 AND EmployeeID='" & SqlText(Me._EmployeeID) & "')", CurrentPage, PageSize, GetAllRows)
+            dtItemToRemove = Me._obj_DL_EmpCtrl.GetDataTable(GetConnection(), "SELECT * FROM EmployeeControl WHERE (ControlType=2 AND EmployeeID='" & SqlText(Me._EmployeeID) & "')", CurrentPage, PageSize, True)
 
             For Each dr In dtItemToRemove.Rows
                 For xRow = 0 To UnAssignedActivities.Length - 1
@@ -770,7 +776,7 @@ Namespace BQWebSuite_ProjectControl
             Dim dr As DataRow
             Dim xRow As Integer
             Dim xItemCount As Integer
-            dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=3 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, GetAllRows)
+            dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=3 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, True)
 
             For Each dr In dtItemToRemove.Rows
                 For xRow = 0 To UnAssignedExp.Length - 1
@@ -829,7 +835,7 @@ Namespace BQWebSuite_ProjectControl
             Dim dr As DataRow
             Dim xRow As Integer
             Dim xItemCount As Integer
-            dtItemToRemove = Me._obj_DL_EmpCtrl.GetDataTable(GetConnection(), "SELECT * FROM EmployeeControl WHERE (ControlType=3 AND EmployeeID='" & SqlText(Me._EmployeeID) & "')", CurrentPage, PageSize, GetAllRows)
+            dtItemToRemove = Me._obj_DL_EmpCtrl.GetDataTable(GetConnection(), "SELECT * FROM EmployeeControl WHERE (ControlType=3 AND EmployeeID='" & SqlText(Me._EmployeeID) & "')", CurrentPage, PageSize, True)
 
             For Each dr In dtItemToRemove.Rows
                 For xRow = 0 To UnAssignedExp.Length - 1
