@@ -40,8 +40,13 @@ Public Class ServiceTests
         Return Parse(db.Http("/BQOWS/BQOService.svc/" & op & "?tokenid=" & token & "&empid=EMP1", body))
     End Function
 
+    ' Signs in: the password travels in the body, the rest in the query.
+    Private Function SignIn(ByVal query As String, ByVal password As String) As Object
+        Return Parse(db.Http("/BQOWS/BQOService.svc/ValidateUser?" & query, json.Serialize(password)))
+    End Function
+
     Private Function Token() As String
-        Return [Get]("ValidateUser", "uid=EMP1&pwd=demo&baseurl=x&datafileID=")("TokenString")
+        Return SignIn("uid=EMP1&baseurl=x&datafileID=", "demo")("TokenString")
     End Function
 
     Private Function List(ByVal op As String, ByVal tokenID As String, Optional ByVal empID As String = "EMP1") As Object()
@@ -50,30 +55,40 @@ Public Class ServiceTests
 
     <Fact>
     Public Sub ValidateUser_FromTheSettingsFile_SignsInOrRefuses()
-        Dim user = [Get]("ValidateUser", "uid=EMP1&pwd=demo&baseurl=x&datafileID=")
+        Dim user = SignIn("uid=EMP1&baseurl=x&datafileID=", "demo")
         Assert.Equal("Successful", user("StatusMessage"))
         Assert.Equal("EMP1", user("EmployeeID"))
         Dim parts = HttpUtility.UrlDecode(user("TokenString")).Split(New String() {"|]"}, StringSplitOptions.None)
         Assert.Equal("BQ", Encryption.DecryptData(parts(1)))
         Assert.Equal("0", parts(4))
-        Assert.Equal("Status: Invalid User ID.", [Get]("ValidateUser", "uid=EMP2&pwd=demo&baseurl=x&datafileID=")("StatusMessage"))
-        Dim wrong = [Get]("ValidateUser", "uid=EMP1&pwd=nope&baseurl=x&datafileID=")
+        Dim notWebUser = SignIn("uid=EMP2&baseurl=x&datafileID=", "demo")
+        Assert.Equal("Status: Invalid User ID.", notWebUser("StatusMessage"))
+        Assert.Null(notWebUser("TokenString"))
+        Dim wrong = SignIn("uid=EMP1&baseurl=x&datafileID=", "nope")
         Assert.Null(wrong("EmployeeID"))
+        Assert.Null(wrong("TokenString"))
         Assert.Equal("Status: Invalid password.", wrong("StatusMessage"))
+        Assert.Throws(Of Net.WebException)(Function() [Get]("ValidateUser", "uid=EMP1&pwd=demo&baseurl=x&datafileID="))
     End Sub
 
     <Fact>
     Public Sub ValidateUser_ThroughTheOnlineHost_HandlesOneOrSeveralDatafiles()
-        Dim one = [Get]("ValidateUser", "uid=jane.smith@example.com&pwd=jane&baseurl=&datafileID=")
+        Dim one = SignIn("uid=jane.smith@example.com&baseurl=&datafileID=", "jane")
         Assert.Equal("Successful", one("StatusMessage"))
         Assert.Equal("EMP1", one("EmployeeID"))
         Assert.Equal("EMP1", List("GetEmployeeList", one("TokenString"))(0)("EmpID"))
-        Dim several = [Get]("ValidateUser", "uid=john.doe@example.com&pwd=john&baseurl=&datafileID=")
+        Dim several = SignIn("uid=john.doe@example.com&baseurl=&datafileID=", "john")
         Assert.Equal("Multiple Datafiles", several("StatusMessage"))
         Dim files As Object() = json.DeserializeObject(several("TokenString"))
         Assert.Equal(New String() {"2", "3"}, files.Select(Function(f) CStr(f("DataFileID"))).ToArray())
-        Assert.Equal("Successful", [Get]("ValidateUser", "uid=john.doe@example.com&pwd=john&baseurl=&datafileID=2")("StatusMessage"))
-        Assert.Equal("Invalid user name or password.", [Get]("ValidateUser", "uid=john.doe@example.com&pwd=x&baseurl=&datafileID=")("StatusMessage"))
+        Assert.Equal("Successful", SignIn("uid=john.doe@example.com&baseurl=&datafileID=2", "john")("StatusMessage"))
+        Assert.Equal("Invalid user name or password.", SignIn("uid=john.doe@example.com&baseurl=&datafileID=", "x")("StatusMessage"))
+        Assert.Null(SignIn("uid=john.doe@example.com&baseurl=&datafileID=2", "x")("TokenString"))
+        Assert.Equal("Multiple Datafiles", SignIn("uid=john.doe@example.com&baseurl=&datafileID=1", "john")("StatusMessage"))
+        ' A datafile whose server does not answer: the refusal shows no connection string
+        Dim accounts = IO.Path.Combine(db.RunFolder, "accounts.xml")
+        IO.File.WriteAllText(accounts, IO.File.ReadAllText(accounts).Replace("</OnlineHost>", "<Account ID=""9""><DataFile ID=""9"" Server=""127.0.0.1,1"" Database=""BQ"" UserID=""sa"" Password=""secret"" /><User Name=""down"" Password=""down"" /></Account></OnlineHost>"))
+        Assert.Equal("The application encountered problem when trying to open your database. ", SignIn("uid=down&baseurl=&datafileID=", "down")("StatusMessage"))
     End Sub
 
     <Theory>
@@ -113,6 +128,8 @@ Public Class ServiceTests
         Dim result = Post("SaveTimeEntryData", t, "[" & entry.Replace("HOURS", "4") & "," & entry.Replace(id, BilledTE).Replace("HOURS", "1") & "]")
         Assert.Equal("Updated Successfully", result(0)("Message"))
         Assert.Equal("A billed time entry cannot be updated.", result(1)("Message"))
+        ' No date: SqlClient refuses year 1 for a datetime, so the update fails and says so
+        Assert.Equal("Error in updating Time Entry", Post("SaveTimeEntryData", t, "[" & entry.Replace("HOURS", "5").Replace(",""TEDate"":""\/Date(1772323200000)\/""", "") & "]")(0)("Message"))
         Assert.Equal(4D, CDec(db.Exec("SELECT TEHours FROM TimeEntry WHERE TEID = '" & id & "'")))
         Assert.Equal(8D, CDec(db.Exec("SELECT TEHours FROM TimeEntry WHERE TEID = '" & BilledTE & "'")))
         Assert.Equal("Data deleted successfully.", Post("SaveTimeEntryData", t, "[{""TEID"":""" & id & """,""ToBeDeleted"":true}]")(0)("Message"))
@@ -128,6 +145,7 @@ Public Class ServiceTests
         Dim result = Post("SaveExpenseEntryData", t, "[" & entry.Replace("UNITS", "3") & "," & entry.Replace(id, BilledEL).Replace("UNITS", "9") & "]")
         Assert.Equal("Updated Successfully", result(0)("Message"))
         Assert.Equal("A billed expense entry cannot be updated.", result(1)("Message"))
+        Assert.Equal("Error in updating Time Entry", Post("SaveExpenseEntryData", t, "[" & entry.Replace("UNITS", "7").Replace(",""ELDate"":""\/Date(1772323200000)\/""", "") & "]")(0)("Message"))
         Assert.Equal(3D, CDec(db.Exec("SELECT ELUnits FROM ExpenseLog WHERE ELID = '" & id & "'")))
         Assert.Equal("Data deleted successfully.", Post("SaveExpenseEntryData", t, "[{""ELID"":""" & id & """,""ToBeDeleted"":true}]")(0)("Message"))
         Assert.Equal(0, db.Exec("SELECT COUNT(*) FROM ExpenseLog WHERE ELID = '" & id & "'"))

@@ -23,10 +23,9 @@ Public Class BQOService
       Dim lBQwsAuth As New BQOHost2011WebServices.BQOHost2011WebServices
       lBQwsAuth.Credentials = System.Net.CredentialCache.DefaultCredentials
       Dim lCurrBQConnection As BQOHost2011WebServices.BQConnection
-      If Not pDataFileID = String.Empty Then
+      lCurrBQConnection = lBQwsAuth.DBConnect(pUserID, pPassword, False)
+      If Not pDataFileID = String.Empty AndAlso lCurrBQConnection.HasMultipleDB AndAlso IsListedDataFile(lCurrBQConnection.Message, pDataFileID) Then
         lCurrBQConnection = lBQwsAuth.GetConnection(pDataFileID)
-      Else
-        lCurrBQConnection = lBQwsAuth.DBConnect(pUserID, pPassword, False)
       End If
 
       If lCurrBQConnection.Message.Equals(String.Empty) Then
@@ -38,7 +37,7 @@ Public Class BQOService
         Try
           lConnx.Open()
         Catch ex As Exception
-          lUser.StatusMessage = "The application encountered problem when trying to open your database. ConnectionString is:  " & vbCrLf & lConnStr
+          lUser.StatusMessage = "The application encountered problem when trying to open your database. "
           Return lUser
         End Try
         Dim lEmpID As String = String.Empty
@@ -103,6 +102,7 @@ Public Class BQOService
         lConnx.Open()
       Catch ex As Exception
         lUser.StatusMessage = "The application encountered problem when trying to open your database. "
+        lUser.TokenString = Nothing
         Return lUser
       End Try
 
@@ -127,10 +127,13 @@ Public Class BQOService
 
         Else
           lUser.StatusMessage = lUserName
+          lUser.TokenString = Nothing
         End If
 
       Else
         lUser.StatusMessage = lUserName
+        lUser.TokenString = Nothing
+        lConnx.Close()
         Return lUser
       End If
       lConnx.Close()
@@ -170,7 +173,7 @@ Public Class BQOService
       For colno = 0 To Dt.Columns.Count - 1
 
 
-        strRow = strRow.Replace(Dt.Columns(colno).Caption & colno.ToString + "¾", Dt.Rows(rowno).Item(colno).ToString)
+        strRow = strRow.Replace(Dt.Columns(colno).Caption & colno.ToString + "¾", Dt.Rows(rowno).Item(colno).ToString.Replace("\", "\\").Replace(Chr(34), "\" & Chr(34)))
       Next
       sb.Append(strRow + "},")
     Next
@@ -181,6 +184,16 @@ Public Class BQOService
     ' Return the JSON string.
     Return sb.ToString()
 
+  End Function
+
+  ' Whether the datafile list that the online host sent for the signed-in user holds pDataFileID
+  Private Function IsListedDataFile(ByVal pDataFileList As String, ByVal pDataFileID As String) As Boolean
+    Dim lds As New DataSet()
+    lds.ReadXml(New StringReader(pDataFileList))
+    For Each dr As DataRow In lds.Tables("WS").Rows
+      If dr("DataFileID").ToString() = pDataFileID Then Return True
+    Next
+    Return False
   End Function
 
   ' The where clause as the client sent it: Mono's UriTemplate matching cuts a query value at its first "=".
@@ -597,7 +610,7 @@ Public Class BQOService
 
               Dim lretStatus As New ReturnStatus
               lretStatus.TEID = pTimeEntryList(iCnt).TEID
-              If bUpdateAllowed Then
+              If bUpdateAllowed AndAlso lblnRetVal Then
                 lretStatus.Message = "Updated Successfully"
               Else
                 If Not strReturnMessage.Equals(String.Empty) Then
@@ -715,7 +728,7 @@ Public Class BQOService
               End If
               Dim lretStatus As New ReturnStatus
               lretStatus.TEID = pExpenseEntryList(iCnt).ELID
-              If bUpdateAllowed Then
+              If bUpdateAllowed AndAlso lblnRetVal Then
                 lretStatus.Message = "Updated Successfully"
               Else
                 If Not strReturnMessage.Equals(String.Empty) Then

@@ -5,7 +5,7 @@ Imports System.ServiceModel.Web
 <ServiceContract(Namespace:="")> _
 Public Interface IBQOService
     <OperationContract()> _
-    <WebGet(UriTemplate:="ValidateUser?uid={pUserID}&pwd={pPassword}&baseurl={pBaseUrl}&datafileID={pDataFileID}", ResponseFormat:=WebMessageFormat.Json)> _
+    <WebInvoke(Method:="POST", UriTemplate:="ValidateUser?uid={pUserID}&baseurl={pBaseUrl}&datafileID={pDataFileID}", ResponseFormat:=WebMessageFormat.Json, RequestFormat:=WebMessageFormat.Json)> _
     Function ValidateUser(ByVal pUserID As String, ByVal pPassword As String, Optional ByVal pBaseUrl As String = "", Optional ByVal pDataFileID As String = "") As ValidateUser
 
     <ServiceKnownType(GetType(ActivityData))> _
