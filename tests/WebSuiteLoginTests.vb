@@ -28,6 +28,7 @@ Public Class WebSuiteLoginTests
     Public Sub Login_RefusesEmptyUsersSupervisorAndAnUnregisteredCopy()
         Assert.Equal("Status: Please enter a valid User ID.", LoginPage(" ", "x").Text("lblStatus"))
         Assert.StartsWith("Status: Supervisor is not allowed", LoginPage("SuperVisor", "x").Text("lblStatus"))
+        Assert.StartsWith("Status: Supervisor is not allowed", LoginPage(" supervisor ", "x").Text("lblStatus"))
         Dim web = LoginPage("EMP1", "demo")
         Assert.Equal("/Mobile/Default.aspx", web.Url)
         Assert.Equal("Status: This copy of Web Suite is not registered. Please contact your administrator to register it.", web.Text("lblStatus"))

@@ -110,6 +110,11 @@ Public Class WebSuitePageTests
         Assert.EndsWith("200.00", web.Text("lblTotAmt"))
         web.Choose("ddRows", "25")
         Assert.EndsWith("650.00", web.Text("lblTotAmt"))
+        ' P4: six invoices with a retainer applied give twelve rows, so the pager has a second page
+        db.Exec(String.Concat(Enumerable.Range(1, 6).Select(Function(n) "INSERT INTO TransactionTable (TransactionID, ProjectID, InvoiceDate, TransactionInvNum, TransactionInvBillAmt, InvRetainerAmtApplied) VALUES (" & Id(200 + n) & ", 'P4', '2026-04-01', " & (1100 + n) & ", 100, 20);")))
+        web = Session("/Mobile/ProjectHistory.aspx", "&ProjectID=P4&ProjectName=Delta")
+        web.Click("&gt;")
+        Assert.Equal("1106", String.Join(",", Regex.Matches(web.Html, "<td>(11\d\d)</td>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).Distinct()))
     End Sub
 
     <Fact>
@@ -162,7 +167,16 @@ Public Class WebSuitePageTests
         Upload(web, page, "README")
         Assert.Contains("cannot be attached", web.Html)
         Assert.False(File.Exists(Path.Combine(LinkedFiles, "README")))
+        Upload(web, page, "page.aspx")
+        Assert.Contains("cannot be attached", web.Html)
+        Assert.False(File.Exists(Path.Combine(LinkedFiles, "page.aspx")))
         Assert.Equal(1, Count("LinkedFiles WHERE LinkedRecordID = '" & teid & "'"))
+        ' A folder that cannot be written: the user is told
+        db.Exec("INSERT INTO Settings (SettingName, SettingValue) VALUES ('LINKED_FILES_PATH', '" & Path.Combine(db.RunFolder, "missing") & "')")
+        web = Session(page)
+        db.Exec("DELETE FROM Settings WHERE SettingName = 'LINKED_FILES_PATH'")
+        Upload(web, page, "lost.txt")
+        Assert.Contains("The file could not be saved", web.Html)
     End Sub
 
     <Fact>

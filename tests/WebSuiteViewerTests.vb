@@ -18,6 +18,8 @@ Public Class WebSuiteViewerTests
                     "INSERT INTO Settings (SettingName, SettingValue) VALUES ('SECURITY_ON', '1');" &
                     "INSERT INTO SecuritySettings (EmployeeID, SecurityType, SecuritySetting) VALUES ('EMP2', 8, '1|1|0|1');" &
                     "INSERT INTO SecuritySettings (EmployeeID, SecurityType, SecuritySetting) VALUES ('EMP3', 8, '0|1|1|1');" &
+                    "INSERT INTO WebUsers (EmployeeID, Misc1, Password) VALUES ('EMP5', 'WS', '" & pwd & "');" &
+                    "INSERT INTO SecuritySettings (EmployeeID, SecurityType, SecuritySetting) VALUES ('EMP5', 10, '0|1|1|1');" &
                     "INSERT INTO TimeEntry (TEID, EmployeeID, ProjectID, ActivityID, TEDate, aHours, TEDescription, TEPosted) VALUES ('{10000000-0000-0000-0000-000000000001}', 'EMP1', 'ALPHA', 'DESIGN', '" & Today & "', 2, 'te-today', -1);" &
                     "INSERT INTO TimeEntry (TEID, EmployeeID, ProjectID, ActivityID, TEDate, aHours, TEDescription, TEPosted) VALUES ('{10000000-0000-0000-0000-000000000002}', 'EMP1', 'BETA', 'DESIGN', '" & Today & "', 3, 'te-second', 0);" &
                     "INSERT INTO TimeEntry (TEID, EmployeeID, ProjectID, ActivityID, TEDate, aHours, TEDescription, TEPosted) VALUES ('{10000000-0000-0000-0000-000000000003}', 'EMP1', 'ALPHA', 'DESIGN', '2001-05-05', 1, 'te-old', 0);" &
@@ -47,6 +49,20 @@ Public Class WebSuiteViewerTests
         Assert.Equal("te-today,te-second,te-old", Shows(web.Html, "te-today", "te-second", "te-old", "te-other"))
         web.Choose("ddApplyFilters", "Approved")
         Assert.Equal("te-today", Shows(web.Html, "te-today", "te-second", "te-old"))
+    End Sub
+
+    <Fact>
+    Public Sub Viewers_NextPageKeepsTheChosenSort()
+        db.Exec("INSERT INTO WebUsers (EmployeeID, Misc1, Password) VALUES ('EMP6', 'WS', '" & Encryption.EncryptData("demo") & "');" &
+                String.Concat(Enumerable.Range(1, 11).Select(Function(n) "INSERT INTO TimeEntry (TEID, EmployeeID, TEDate, aHours, TEDescription) VALUES ('" & Guid.NewGuid().ToString() & "', 'EMP6', '" & Today & "', " & n & ", 'p" & n & "');" &
+                    "INSERT INTO ExpenseLog (ELID, EmployeeID, ELDate, ELChgAmt, ELDescription) VALUES ('" & Guid.NewGuid().ToString() & "', 'EMP6', '" & Today & "', " & n & ", 'p" & n & "');")))
+        For Each page In {"mTimeViewer.aspx|Hours", "mExpViewer.aspx|Amount"}
+            Dim web = Session("EMP6", page.Split("|"c)(0))
+            web.Click(page.Split("|"c)(1))
+            If Not web.Html.Contains(">p11<") Then web.Click(page.Split("|"c)(1)) ' descending
+            web.Click("&gt;")
+            Assert.Equal("p1", Shows(web.Html, "p1", "p11"))
+        Next
     End Sub
 
     <Fact>
@@ -91,6 +107,13 @@ Public Class WebSuiteViewerTests
         web.Choose("ddPeriod", "All")
         web.Click("Delete", 0)
         Assert.Equal("/Mobile/mDelete.aspx", web.Url)
+        ' Another employee's entries stay
+        For Each other In {"Type=TIME&ID=10000000-0000-0000-0000-000000000004", "Type=EXP&ID=20000000-0000-0000-0000-000000000003"}
+            web.Get("/Mobile/mDelete.aspx?" & other)
+            web.Post(New Specialized.NameValueCollection From {{"cmdYes", "Yes"}})
+            Assert.Equal("This entry cannot be deleted.", web.Text("lblMessage"))
+        Next
+        Assert.Equal(1, db.Exec("SELECT COUNT(*) FROM ExpenseLog WHERE ELID = '{20000000-0000-0000-0000-000000000003}'"))
         web.Get("/Mobile/mDelete.aspx?Type=TIME&ID=" & teid)
         web.Post(New Specialized.NameValueCollection From {{"cmdNo", "No"}})
         Assert.Equal("/Mobile/mTimeViewer.aspx", web.Url)
@@ -107,10 +130,15 @@ Public Class WebSuiteViewerTests
     End Sub
 
     <Fact>
-    Public Sub Security_KeepsAnEntryWithoutDeletePermissionAndRefusesTheTimeCard()
+    Public Sub Security_KeepsAnEntryWithoutDeletePermissionAndRefusesTheTimeCardOrExpenseLog()
         Dim web = Session("EMP2", "mDelete.aspx?Type=TIME&ID=10000000-0000-0000-0000-000000000004")
         web.Post(New Specialized.NameValueCollection From {{"cmdYes", "Yes"}})
         Assert.Equal(1, db.Exec("SELECT COUNT(*) FROM TimeEntry WHERE TEID = '{10000000-0000-0000-0000-000000000004}'"))
         Assert.StartsWith("<center><font face=Arial><b>You do not have proper permissions", Session("EMP3", "mTimeViewer.aspx").Html)
+        ' Without the expense log a user still logs in; only the expense viewer refuses
+        web = New WebSession(db)
+        web.Login("EMP5", "demo")
+        Assert.Equal("/Mobile/mNavigator.aspx", web.Url)
+        Assert.StartsWith("<center><font face=Arial><b>You do not have proper permissions", web.Get("/Mobile/mExpViewer.aspx"))
     End Sub
 End Class

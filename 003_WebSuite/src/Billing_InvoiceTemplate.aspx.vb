@@ -131,7 +131,7 @@ Partial Public Class Billing_InvoiceTemplate
 
                     node5.SelectAction = TreeNodeSelectAction.Select
                     node5.Text = Path.GetFileName(str2)
-                    node5.Value = Path.GetFileName(str2)
+                    node5.Value = Path.GetFileName(str2.Replace("%", "%25"))
                     node5.PopulateOnDemand = False
                     fi_Parent.ChildNodes.Add(node5)
 
@@ -155,9 +155,9 @@ Partial Public Class Billing_InvoiceTemplate
     Protected Sub cmdOk_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles cmdOk.Click
         If Not tv.SelectedNode Is Nothing Then
             If tv.SelectedNode.ValuePath.Contains(".rpc") Then
-                ' The opener's field gets "folder\file". If the opener or field is gone, the catch
-                ' still closes the window.
-                Page.ClientScript.RegisterClientScriptBlock(GetType(Billing_InvoiceTemplate), "Alert Message", "<script language=Javascript>" & "try{" & "window.opener.document.getElementById('" & HttpUtility.JavaScriptStringEncode(Request.QueryString("pTextBox")) & "').value = '" & HttpUtility.JavaScriptStringEncode(tv.SelectedNode.Parent.Value & "\" & tv.SelectedNode.Value) & "'" & ";" & "window.close();}catch(e){window.close();};</script>")
+                ' The opener's field gets "folder\file", the file's real name from the node's text. If
+                ' the opener or field is gone, the catch still closes the window.
+                Page.ClientScript.RegisterClientScriptBlock(GetType(Billing_InvoiceTemplate), "Alert Message", "<script language=Javascript>" & "try{" & "window.opener.document.getElementById('" & HttpUtility.JavaScriptStringEncode(Request.QueryString("pTextBox")) & "').value = '" & HttpUtility.JavaScriptStringEncode(tv.SelectedNode.Parent.Value & "\" & tv.SelectedNode.Text) & "'" & ";" & "window.close();}catch(e){window.close();};</script>")
             End If
         End If
     End Sub

@@ -76,8 +76,9 @@ Public Class Mobile_Default
         If Txt_Userid.Text.Trim() = "" Then
             lblStatus.Text = "Status: Please enter a valid User ID."
         Else
-            ' The check is case-insensitive, so any casing of SUPERVISOR is refused here.
-            If Txt_Userid.Text.ToUpper = "SUPERVISOR" Then
+            ' The check is case-insensitive and reads the trimmed ID as the checks below do, so any
+            ' casing of SUPERVISOR is refused here.
+            If Txt_Userid.Text.Trim().ToUpper = "SUPERVISOR" Then
                 lblStatus.Text = "Status: Supervisor is not allowed to login. Enter a valid Wed Suite User ID."
             Else
                 Session("gs_ClientIPAddress") = Request.UserHostName  'to get local host name to Log file
@@ -132,11 +133,11 @@ Public Class Mobile_Default
                 End If
 
                 ' This is reached only when login did not complete. The licence status takes
-                ' precedence over the validation message.
+                ' precedence over the validation message; with neither, the logon message stays.
                 lblStatus.Visible = True
                 If lsStatus <> "" Then
                     lblStatus.Text = lsStatus
-                Else
+                ElseIf lsValidate <> "" Then
                     lblStatus.Text = lsValidate
                 End If
 
@@ -159,9 +160,7 @@ Public Class Mobile_Default
         Dim connection As System.Data.OleDb.OleDbConnection = CType(Session("cnGlobal"), System.Data.OleDb.OleDbConnection)
         If Not connection Is Nothing Then
             If connection.State = Data.ConnectionState.Open Then
-                If Err.Number <> 0 Then
-                    connection.Close()
-                End If
+                connection.Close()
             End If
         End If
         ' Directory.Exists returns False for an empty path, so a session without an export folder
@@ -428,7 +427,7 @@ Public Class Mobile_Default
             If byApplicationSecurity(2) = 0 Then Session("giELAllowDelete") = False
             If byApplicationSecurity(3) = 0 Then Session("giELAllowAddNew") = False
             If byApplicationSecurity(4) = 0 Then Session("giELReadAllEmpData") = False
-            If byApplicationSecurity(5) = 0 Then Session("giELPostWhenEmpIsMgr") = False
+            If byApplicationSecurity(5) = 0 Then Session("giELPostWhenEmpIsMgr") = False Else Session("giELPostWhenEmpIsMgr") = True
             If byApplicationSecurity(6) = 0 Then Session("giELAllowPost") = False
 
             If byApplicationSecurity(7) = 0 Then Session("giELAccesBillCol") = False
@@ -457,13 +456,6 @@ Public Class Mobile_Default
                 Session("giEL_SkipEmployeeControl") = True
             Else
                 Session("giEL_SkipEmployeeControl") = CBool(byApplicationSecurity(22)) 'security setting changed to skip employee control instead of allowing just to supervisor
-            End If
-
-            ' Response.End stops the whole request. For a user without expense-log access, the
-            ' redirect to the navigator after this call is never reached.
-            If Session("giAllowToUseEL") = False Then
-                Response.Write("<center><font face=Arial><b>You do not have proper permissions to access this page.<br>Please contact your System Administrator.<br>")
-                Response.End()
             End If
         End If
 

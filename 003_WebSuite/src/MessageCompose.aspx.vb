@@ -160,7 +160,7 @@ Inherits System.Web.UI.Page
         ' The attach page files the upload under the temporary GUID with type 16. Sending looks it
         ' up again by that GUID.
         ls_Script = ls_Script + "&Type=" + CStr(16) + "'" 'type 16 represent message
-        If ID <> "" Then
+        If ViewState("Temp_MessageID").ToString <> "" Then
             ClientScript.RegisterClientScriptBlock(GetType(Message_MessageCompose), "MyWin", ls_Script + ",'FileAttach','status=0,top=200,left=300,toolbar=0,height=430,scrollbars=1,resizable=1, width=630');Wnd.focus()</script>")
         End If
     End Sub

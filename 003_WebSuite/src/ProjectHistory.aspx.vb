@@ -152,8 +152,8 @@ Partial Public Class ProjectHistory
 
         grdProjectHistory.PageSize = ddRows.SelectedValue
 
-        ' Any failure below, in the queries or the binding, is swallowed and the grid keeps what
-        ' it showed before.
+        ' Any failure below, in the queries or the binding, is shown in a message and the grid keeps
+        ' what it showed before.
         Try
             Dim ls_ProjID As String
             Dim ls_sql As String = ""
@@ -251,6 +251,9 @@ Partial Public Class ProjectHistory
             ls_sql += "FROM TransactionTable LEFT JOIN Payment ON TransactionTable.PayID = Payment.PayID "
             ls_sql += "WHERE (TransactionTable.PayID IS NOT NULL) "
             ls_sql += "AND (TransactionTable.ProjectID = '" & ls_ProjID & "') AND (Payment.PayMethod='4') "
+            ' The pager counts the rows of the history itself: an invoice with a retainer applied
+            ' gives two rows, and UNION merges equal ones.
+            grdProjectHistory.VirtualItemCount = CInt(gf_ExecuteQueryScalar("SELECT COUNT(*) FROM (" & ls_sql & ") AS History;", Session.Item("cnGlobal")))
             ' Ordered as the view sorts it, so that each page is cut from the same order.
             ls_sql += "ORDER BY Invoice, TranDate, TranType;"
 
@@ -292,7 +295,7 @@ Partial Public Class ProjectHistory
 
 
         Catch ex As Exception
-
+            Alert.Show("The history could not be shown: " & ex.Message, "alert")
         End Try
 
     End Sub

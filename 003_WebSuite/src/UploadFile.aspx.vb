@@ -65,6 +65,9 @@ Partial Class FileAttach_UploadFile
                 If ext = "" Then
                     Alert.Show("This file does not have a program associated with it and therefore cannot be attached.", "alert")
                     Exit Sub
+                ElseIf fp_checkExtType(ext.TrimStart("."c)) Then
+                    Alert.Show("Programs and server pages cannot be attached.", "alert")
+                    Exit Sub
                 Else
                     Dim pName As String = IO.Path.GetFileNameWithoutExtension(FileName)
                     Do Until IO.File.Exists(newFileName) = False
@@ -158,7 +161,7 @@ Partial Class FileAttach_UploadFile
                                     WriteToEventLogFile(Session("gs_UserID").ToString, "Link Files", "New", FileName)
                                 End If
                             Catch ex As Exception
-
+                                Alert.Show("The file was saved but could not be linked: " & ex.Message, "alert")
                             End Try
 
                         Else
@@ -166,7 +169,7 @@ Partial Class FileAttach_UploadFile
                             Page.ClientScript.RegisterClientScriptBlock(GetType(FileAttach_UploadFile), "MyWin", "<script language=Javascript>window.close(); try{ window.opener.document.getElementById('AttachmentTempName').value='" & pFilename & "';window.opener.RefreshOpener()}catch(e){window.close();};</script>")
                         End If
                     Catch ex As Exception
-
+                        Alert.Show("The file could not be saved: " & ex.Message, "alert")
                     End Try
                 End If
 
@@ -180,7 +183,7 @@ Partial Class FileAttach_UploadFile
 
     Private Function fp_checkExtType(ByVal pfileExt As String) As Boolean
         Select Case pfileExt.ToLower
-            Case "exe", "dll"
+            Case "exe", "dll", "com", "bat", "cmd", "msi", "vbs", "ps1", "sh", "aspx", "asmx", "ashx", "ascx", "asax", "axd", "svc", "config", "cshtml", "vbhtml", "asp"
                 Return True
             Case Else
                 Return False

@@ -143,6 +143,9 @@ Public Class mAddEditEL
                 & "WHERE ExpenseLog.ELID='{" & strELID & "}';"
             dtblExpense = mdlGProc.gf_GetDataTable(CType(Session("cnGlobal"), OleDb.OleDbConnection), SQLString, 0, 10, Session("MaximumRecords"), False)
         End If
+        If dtblExpense.Rows.Count = 0 Then
+            Exit Sub
+        End If
 
 
         dateEmpDate = CDate(dtblExpense.Rows(0).Item("ELDate"))
@@ -204,7 +207,9 @@ Public Class mAddEditEL
 
         fp_SetSecurity()
 
-        chkBillable.Checked = CType(dtblExpense.Rows(0).Item("ELBillable"), Boolean)
+        If Not IsDBNull(dtblExpense.Rows(0).Item("ELBillable")) Then
+            chkBillable.Checked = CType(dtblExpense.Rows(0).Item("ELBillable"), Boolean)
+        End If
 
         dtblExpense.Dispose()
 
@@ -301,7 +306,7 @@ Public Class mAddEditEL
                 'Read all employee data
                 If arrCurrentSecurityLevel(4) = 0 Then Session("giELReadAllEmpData") = False
                 'Allow to Post When Employee Is Manager
-                If arrCurrentSecurityLevel(5) = 0 Then Session("giELPostWhenEmpIsMgr") = False
+                If arrCurrentSecurityLevel(5) = 0 Then Session("giELPostWhenEmpIsMgr") = False Else Session("giELPostWhenEmpIsMgr") = True
                 'The Works Posted column will be disabled if Sessionsn_ELAllowPost is false
                 If arrCurrentSecurityLevel(6) = 0 Then Session("giELAllowPost") = False
                 'The Works Billed column will be disabled if Sessionsn_ELAccesBillCol is false
@@ -638,6 +643,10 @@ Public Class mAddEditEL
             strErrMsg = strErrMsg & "Value is too large for Mark Up field." & Chr(13) & Chr(10)
 
         End Try
+        If strErrMsg <> "" Then
+            Alert.Show(strErrMsg.TrimEnd(), "alert")
+            Return False
+        End If
 
         strCost = txtCost.Text.Trim
         strHoursTax = ""
@@ -788,7 +797,7 @@ Public Class mAddEditEL
             End Select
         End If
 
-        If Session("AllowNegTE") = False And (pUnits < 0 Or pUnits < 0) Then
+        If Session("AllowNegTE") = False And (pUnits < 0 Or Val(pCost) < 0) Then
             saveExpenseLog = False
             Exit Function
         End If
@@ -842,8 +851,9 @@ Public Class mAddEditEL
 
                 strEmployeeSQL = "SELECT EmployeeGroupDetail.EmployeeID FROM BudgetExpense INNER JOIN EmployeeGroupDetail "
                 strEmployeeSQL = strEmployeeSQL & "ON BudgetExpense.EGID = EmployeeGroupDetail.EGID WHERE "
-                strEmployeeSQL = strEmployeeSQL & "((BudgetExpense.BudgetID = '" & ff_QuoteSql(strBudgetID) & "'));"
+                strEmployeeSQL = strEmployeeSQL & "((BudgetExpense.BudgetID = '" & ff_QuoteSql(strBudgetID) & "') AND (EmployeeGroupDetail.EmployeeID = ?));"
                 cmdEMD.CommandText = strEmployeeSQL
+                cmdEMD.Parameters.AddWithValue("?", udcExpenseLog.EmployeeID)
                 drEMD = cmdEMD.ExecuteReader
                 If drEMD.Read = False Then
                     If drEMD.IsClosed = False Then drEMD.Close()
@@ -876,7 +886,12 @@ Public Class mAddEditEL
             udcExpenseLog.Description = pELDescription
         End If
 
-        udcExpenseLog.Billable = udcExpenseLog.ExpenseTable.Rows(0).Item("ExpBillable")
+        udcExpenseLog.Billable = chkBillable.Checked
+        If chkReimb.Enabled = False Then
+            udcExpenseLog.Reimbursable = Val(udcExpenseLog.ExpenseTable.Rows(0).Item("Reimbursable") & "") <> 0
+        Else
+            udcExpenseLog.Reimbursable = chkReimb.Checked
+        End If
         udcExpenseLog.Tax1 = 0
         udcExpenseLog.Tax2 = 0
         udcExpenseLog.Tax3 = 0
@@ -1011,7 +1026,7 @@ Public Class mAddEditEL
 
         End If
 
-        If Session("AllowNegTE") = False And (pUnits < 0 Or pUnits < 0) Then
+        If Session("AllowNegTE") = False And (pUnits < 0 Or Val(pCost) < 0) Then
             updateExpenseLog = False
             Exit Function
         End If

@@ -39,6 +39,8 @@ Partial Public Class mDelete
         Dim lsTE As TimeEntry
 
         iTEDeleteID = Request.QueryString.Get("ID")
+        ' Only the user's own entries are deleted here, as the viewer lists only those
+        If gf_ExecuteQueryScalar("SELECT COUNT(*) FROM TimeEntry WHERE TEID = ? AND EmployeeID = ?", Session("cnGlobal"), New Guid(iTEDeleteID), Session("gs_UserID")) = "0" Then lblMessage.Text = "This entry cannot be deleted." : Exit Sub
 
         If Session("gs_DataProvider") = "JET" Then
             lsTE = New BQWS_TimeEntry.TimeEntry(Session("cnGlobal"), BQWS_DataBaseType.MSAccess)
@@ -60,12 +62,15 @@ Partial Public Class mDelete
         Dim iResult As Short
 
         iELDeleteID = Request.QueryString.Get("ID")
+        If gf_ExecuteQueryScalar("SELECT COUNT(*) FROM ExpenseLog WHERE ELID = ? AND EmployeeID = ?", Session("cnGlobal"), New Guid(iELDeleteID), Session("gs_UserID")) = "0" Then lblMessage.Text = "This entry cannot be deleted." : Exit Sub
 
         iResult = 0
         iResult = gf_DeleteRecord(iELDeleteID, "GUID", "ELID", "ExpenseLog", Session("gs_DataProvider"), CType(Session("cnGlobal"), OleDb.OleDbConnection))
         If iResult = 0 Then
             Call gf_DeleteFromWorkFlow(iELDeleteID, True, Nothing, BQWS_SrvcTypes.ExpenseLog)
             Response.Redirect("mExpViewer.aspx", True)
+        Else
+            lblMessage.Text = "This entry cannot be deleted."
         End If
 
     End Sub

@@ -14,6 +14,12 @@ Partial Class Mobile_mExpViewer
                 ddPeriod.SelectedValue = Session("mPeriod")
             End If
             Session("FirstDayOfWeek") = gf_ConvertWeekDayToNumber(gf_GetSettings(CType(Session("cnGlobal"), OleDb.OleDbConnection), "WEEK_WEEKBEGINDAY", System.Globalization.CultureInfo.CurrentCulture.DateTimeFormat.DayNames(0), False, ""))
+            ' Response.End stops the whole request, so a user without expense-log access (set at
+            ' login) never gets the entries.
+            If Session("giAllowToUseEL") = False Then
+                Response.Write("<center><font face=Arial><b>You do not have proper permissions to access this page.<br>Please contact your System Administrator.<br>")
+                Response.End()
+            End If
             Call fp_GetExpenseEntries(0, 1000, "")
         End If
     End Sub
@@ -82,7 +88,7 @@ Partial Class Mobile_mExpViewer
        Handles gridEL.PageIndexChanged
 
         gridEL.CurrentPageIndex = e.NewPageIndex
-        fp_GetExpenseEntries(e.NewPageIndex, gridEL.PageSize, "")
+        fp_GetExpenseEntries(e.NewPageIndex, gridEL.PageSize, ViewState("SortCriteria") & "")
         gridEL.SelectedIndex = -1
 
     End Sub
@@ -105,7 +111,7 @@ Partial Class Mobile_mExpViewer
     Protected Sub ddPeriod_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles ddPeriod.SelectedIndexChanged
         Session("mPeriod") = ddPeriod.SelectedValue
         gridEL.CurrentPageIndex = 0
-
+        ViewState("SortCriteria") = ""
         fp_GetExpenseEntries(gridEL.CurrentPageIndex, gridEL.PageSize, "")
 
     End Sub
@@ -130,6 +136,7 @@ Partial Class Mobile_mExpViewer
         End If
 
         strSortCriteria = "ORDER BY " & strSortCriteria & ";"
+        ViewState("SortCriteria") = strSortCriteria
 
 
         Call fp_GetExpenseEntries(gridEL.CurrentPageIndex, gridEL.PageSize, strSortCriteria)

@@ -122,7 +122,8 @@ Partial Class Mobile_mTimeViewer
 
         ' The index is set before binding so the grid renders the requested page.
         gridTE.CurrentPageIndex = e.NewPageIndex
-        fp_GetTimeEntries(e.NewPageIndex, gridTE.PageSize, "")
+        ' The page keeps the order that the last sort click chose.
+        fp_GetTimeEntries(e.NewPageIndex, gridTE.PageSize, ViewState("SortCriteria") & "")
         ' Clears the selection because the rows on screen have changed.
         gridTE.SelectedIndex = -1
 
@@ -151,6 +152,7 @@ Partial Class Mobile_mTimeViewer
         ' Returns to the first page, since the new period may have fewer pages than the current
         ' index.
         gridTE.CurrentPageIndex = 0
+        ViewState("SortCriteria") = ""
         fp_GetTimeEntries(gridTE.CurrentPageIndex, gridTE.PageSize, "")
 
 
@@ -177,6 +179,7 @@ Partial Class Mobile_mTimeViewer
             Session("TCSV_LastSortOrder") = "ASC"
         End If
         strSort = "ORDER BY " & strSort & ";"
+        ViewState("SortCriteria") = strSort
         fp_GetTimeEntries(gridTE.CurrentPageIndex, gridTE.PageSize, strSort)
         ' The field is saved only after the fetch, so the comparison above sees the previous
         ' click.

@@ -91,7 +91,6 @@ Namespace BQExpenseLog
         'pELID: the ID to give the new entry; a new one when empty
         Public Function InsertExpenseLog(ByVal pELID As String) As Boolean
             ELID = If(pELID <> "", pELID, Guid.NewGuid().ToString())
-            Reimbursable = Val(TableValue(ExpenseTable, "Reimbursable", "0")) <> 0
             Return Save("INSERT INTO ExpenseLog (EmployeeID, ProjectID, ExpID, ELDate, ELUnits, ELCost, ELCostAmt, ELMarkup, ELChgAmt, ELDescription, ELBillable, ELPosted, " & _
                         "Reimbursable, ApprovalStatus, ApprovedBy, ELTax1, ELTax2, ELTax3, ELMemo, ELMemoFlag, ShowMemoOnJournal, ShowMemoOnInvoice, Other1, Other2, Other3, IsSub, LastUpdated, ELID) " & _
                         "VALUES (?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?, ?)")

@@ -364,7 +364,7 @@ Namespace BQWebSuite_ProjectControl
                         strActQuery = "SELECT Activity.ActivityID as ItemID,Activity.ActivityBillable as Billable, Activity.ActivityDescription as Item1, " & _
                         "(CASE WHEN ProjectControl.ProjectID='" & SqlText(Me._ProjectID) & "' THEN -1 ELSE 0 END) AS IsAssigned,(CASE WHEN ProjectControl.Billable='-1' THEN -1 ELSE 0 END) AS ControlBillable,(CASE WHEN (ACTIVITY.IsInActive=0)THEN -1 ELSE 0 END) AS IsActive,'' as EClassification " & _
                         " FROM ProjectControl RIGHT JOIN Activity ON ProjectControl.ControlID=Activity.ActivityID WHERE " & _
-                        " (ProjectControl.ProjectID='" & SqlText(Me._ProjectID) & "' OR ProjectControl.ProjectID IS NULL AND ProjectControl.ControlType=2) AND"
+                        " (ProjectControl.ProjectID='" & SqlText(Me._ProjectID) & "' AND ProjectControl.ControlType=2) AND"
                     ElseIf Me._ShowOnlyUnAssigned Then
                         strActQuery = "SELECT Activity.ActivityID as ItemID,Activity.ActivityBillable as Billable, Activity.ActivityDescription as Item1, " & _
                                       "(CASE WHEN ACTIVITY.IsInActive=0 THEN 0 ELSE 0 END) AS IsAssigned,'0' as ControlBillable,(CASE WHEN (ACTIVITY.IsInActive=0)THEN -1 ELSE 0 END) AS IsActive,'' as EClassification " & _
@@ -655,9 +655,8 @@ Namespace BQWebSuite_ProjectControl
             Dim xRow As Integer
             Dim xItemCount As Integer
             dtItemToRemove = Me._obj_DL_ProjCtrl.GetDataTable(GetConnection(), "SELECT * FROM ProjectControl WHERE (ControlType=2 AND ProjectID='" & SqlText(Me._ProjectID) & "')", CurrentPage, PageSize, True)
-            ' Unlike the other save routines, any failure here is dropped and not rethrown. Rows
-            ' already deleted or inserted before it stay as they are. The other routines let
-            ' exceptions reach the caller.
+            ' As in the other save routines, a failure reaches the caller. Rows already deleted or
+            ' inserted before it stay as they are.
             Try
 
                 For Each dr In dtItemToRemove.Rows
@@ -708,7 +707,7 @@ Namespace BQWebSuite_ProjectControl
                     If Not objDLProjectCtrl Is Nothing Then objDLProjectCtrl = Nothing
                 End With
             Catch ex As Exception
-
+                Throw
             End Try
 
         End Sub
