@@ -183,7 +183,7 @@ Public Class Project
                     For Each objItem In dtblData.Rows
                         strProjID = objItem.Item("ProjectID")
                         'Look for the project in the dtblProject and Set IsTEProj to 1
-                        rowProject = dtblProject.Select("ProjectID ='" & strProjID & "'")
+                        rowProject = dtblProject.Select("ProjectID ='" & Replace(strProjID, "'", "''") & "'")
                         rowProject(0).Item("IsTEProj") = 1 'TRUE
                         rowProject(0).AcceptChanges()
                     Next objItem
@@ -217,7 +217,7 @@ Public Class Project
                     For Each objItem In dtblData.Rows
                         strProjID = objItem.Item("ProjectID")
                         'Look for the project in the dtblProject and Set IsELProj to 1
-                        rowProject = dtblProject.Select("ProjectID ='" & strProjID & "'")
+                        rowProject = dtblProject.Select("ProjectID ='" & Replace(strProjID, "'", "''") & "'")
                         rowProject(0).Item("IsELProj") = 1 'TRUE
                         rowProject(0).AcceptChanges()
                     Next objItem

@@ -406,7 +406,7 @@ Partial Public Class ProjectHistory
 
             fp_MakeGridColumns(Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder"))
 
-            Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim() & "'"
+            Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
 
             '6/28/2010 - Added logic for sorting.
             Session.Item("TotAmt") = 0
@@ -426,7 +426,7 @@ Partial Public Class ProjectHistory
                 End If
                 ' Only rows of the current project are shown; ProjectID is trimmed before
                 ' comparing.
-                ldv_view.RowFilter = "ProjectID='" & Session.Item("ProjectID").ToString.Trim() & "'"
+                ldv_view.RowFilter = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
                 grdProjectHistory.DataSource = ldv_view
                 grdProjectHistory.DataBind()
             End If
@@ -441,7 +441,7 @@ Partial Public Class ProjectHistory
 
             fp_MakeGridColumns(Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills"))
 
-            Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim() & "'"
+            Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
 
             '6/28/2010 - Added logic for sorting.
             Session.Item("TotAmt") = 0
@@ -459,7 +459,7 @@ Partial Public Class ProjectHistory
 
                     fb_toggle = Not fb_toggle
                 End If
-                ldv_view.RowFilter = "ProjectID='" & Session.Item("ProjectID").ToString.Trim() & "'"
+                ldv_view.RowFilter = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
                 grdProjectHistory.DataSource = ldv_view
                 grdProjectHistory.DataBind()
             End If
@@ -570,7 +570,7 @@ Partial Public Class ProjectHistory
             prow("UR") = 0
             prow("Units") = 0
             prow("Amount") = 0
-            For Each ldr_pd In _dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").Select("ProjectID='" & ldr_Row("ProjectID").ToString & "' AND PONumber='" & ldr_Row("PONumber").ToString & "'")
+            For Each ldr_pd In _dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").Select("ProjectID='" & ldr_Row("ProjectID").ToString.Replace("'", "''") & "' AND PONumber='" & ldr_Row("PONumber").ToString.Replace("'", "''") & "'")
                 prow("Units") += Decimal.Parse(ldr_pd("Units").ToString)
                 prow("UR") += Decimal.Parse(ldr_pd("UR").ToString)
                 prow("Amount") += Decimal.Parse(ldr_pd("Amount").ToString)
@@ -664,7 +664,7 @@ Partial Public Class ProjectHistory
             Dim ldr_VendorBill As DataRow
             ldr_VendorBill = ldt_VendorBills.NewRow
             Dim Total As Decimal = 0
-            For Each ldr_VendorBills In ldt_temp.Select("ProjectID='" & ldr_Row("ProjectID").ToString & "' AND BillNumber='" & ldr_Row("BillNumber").ToString & "'")
+            For Each ldr_VendorBills In ldt_temp.Select("ProjectID='" & ldr_Row("ProjectID").ToString.Replace("'", "''") & "' AND BillNumber='" & ldr_Row("BillNumber").ToString.Replace("'", "''") & "'")
                 ' Fields other than Amount take the values of the last matching row.
                 ldr_VendorBill("VendorBillID") = ldr_VendorBills("VendorBillID")
                 ldr_VendorBill("Bill Number") = ldr_VendorBills("BillNumber")
