@@ -79,5 +79,8 @@ Public Class WebSuiteExpenseEntryTests
         Save("EMP2", "P1", "1", Date.Today.Year.ToString(), "")
         Assert.Equal(1, Count("EmployeeID = 'EMP1' AND ProjectID = 'P4' AND ELPosted = -1"))
         Assert.Equal(1, Count("EmployeeID = 'EMP2' AND ProjectID = 'P1' AND ELPosted = -1"))
+        ' An edit keeps the employee's automatic approval, whatever the approval box says
+        Save("EMP2", "P1", "2", Date.Today.Year.ToString(), "", db.Exec("SELECT ELID FROM ExpenseLog WHERE EmployeeID = 'EMP2' AND ProjectID = 'P1'").ToString())
+        Assert.Equal(1, Count("EmployeeID = 'EMP2' AND ProjectID = 'P1' AND ELUnits = 2 AND ELPosted = -1"))
     End Sub
 End Class

@@ -95,6 +95,8 @@ Public Class WebSuitePageTests
         Assert.Contains("<td>Open</td>", Row(web.Html, "PO-1"))
         Assert.Contains("<td>Partially Received</td>", Row(web.Html, "PO-2"))
         Assert.Contains("<td>Closed</td>", Row(web.Html, "PO-3"))
+        web.Choose("ddRows", "25") ' the purchase orders stay on screen
+        Assert.Contains("<td>Closed</td>", Row(web.Html, "PO-3"))
         web.Choose("rblProjectHistory", "Vendor Bill")
         Assert.Contains("<td>600</td>", Row(web.Html, "VB-1"))
         Assert.EndsWith("600.00", web.Text("lblTotAmt"))

@@ -374,7 +374,12 @@ Partial Public Class ProjectHistory
         ' Back to the first page because the old index may lie beyond the new page count, e.g.
         ' page index 4 at 10 rows per page with 45 rows has no match at 50 rows per page.
         grdProjectHistory.CurrentPageIndex = 0
-        fp_FillHistoryGrid(0)
+        ' The purchase order and vendor bill views are not paged: they are shown again as they are.
+        If rblProjectHistory.SelectedIndex > 0 Then
+            rblProjectHistory_SelectedIndexChanged(sender, e)
+        Else
+            fp_FillHistoryGrid(0)
+        End If
     End Sub
     Protected Sub grdProjectHistory_SortCommand(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridSortCommandEventArgs) Handles grdProjectHistory.SortCommand
         'Purpose: To sort the grid according to selected column names
