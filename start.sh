@@ -40,7 +40,7 @@ wait_port() {
 ports() { sed -e "s/127\.0\.0\.1,14330/127.0.0.1,$SQL_PORT/g" -e "s/127\.0\.0\.1:14331/127.0.0.1:$HOST_PORT/g" "$1"; }
 relink() { rm -f "$2"; ports "$1" >"$2"; }
 
-dotnet "$SQLDLL" "$SQL_PORT" "$RUN/bq.sqlite" "$ROOT/003_WebSuite/src/Setting/BQDatabase.sql" $SAMPLE \
+dotnet "$SQLDLL" "$SQL_PORT" "$RUN/bq.sqlite" "$ROOT/WebSuite/Setting/BQDatabase.sql" $SAMPLE \
   >"$RUN/sqlserver.log" 2>&1 &
 echo $! >>"$RUN/pids"
 
@@ -49,11 +49,11 @@ mono "$HOSTEXE" "$HOST_PORT" "$RUN/accounts.xml" >"$RUN/onlinehost.log" 2>&1 &
 echo $! >>"$RUN/pids"
 
 rm -rf "$RUN/site"
-cp -rs "$ROOT/003_WebSuite/src" "$RUN/site"
-cp -rs "$ROOT/002_BQOWSWebService/src" "$RUN/site/BQOWS"
-relink "$ROOT/003_WebSuite/src/Setting/BQWEBIS2011.ini" "$RUN/site/Setting/BQWEBIS2011.ini"
+cp -rs "$ROOT/WebSuite" "$RUN/site"
+cp -rs "$ROOT/BQOWSWebService" "$RUN/site/BQOWS"
+relink "$ROOT/WebSuite/Setting/BQWEBIS2011.ini" "$RUN/site/Setting/BQWEBIS2011.ini"
 mkdir -p "$RUN/site/Invoices" "$RUN/site/LinkedFiles"   # the folders that the settings' defaults name
-relink "$ROOT/002_BQOWSWebService/src/web.config" "$RUN/site/BQOWS/web.config"
+relink "$ROOT/BQOWSWebService/web.config" "$RUN/site/BQOWS/web.config"
 
 fastcgi-mono-server4 "/applications=/:$RUN/site/,/BQOWS:$RUN/site/BQOWS/" "/socket=tcp:127.0.0.1:$FCGI_PORT" \
   >"$RUN/fastcgi.log" 2>&1 &

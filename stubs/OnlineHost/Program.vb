@@ -1,5 +1,5 @@
 ' Online host stand-in: a plain stand-in for the outside sign-in ("online host") SOAP service that the
-' client proxy BQOHost2011WebServices (002_BQOWSWebService/src/BQOHost2011WebServices/Reference.vb) calls.
+' client proxy BQOHost2011WebServices (BQOWSWebService/BQOHost2011WebServices/Reference.vb) calls.
 ' It serves SOAP 1.1, document/literal wrapped, over System.Net.HttpListener on 127.0.0.1 (any path), and
 ' answers only the operations the service calls, from an accounts file of its own:
 '   - DBConnect with checkUserType (wire element "With userName, userPswd and checkUserType", encoded

@@ -1,4 +1,4 @@
--- SampleData.sql: sample data that the start command loads into the SQL Server stand-in after 003_WebSuite/src/Setting/BQDatabase.sql.
+-- SampleData.sql: sample data that the start command loads into the SQL Server stand-in after WebSuite/Setting/BQDatabase.sql.
 INSERT INTO Employee (EmployeeID, EmpFName, EmpLName, EmpEmail, EmpTitle, EmpBillRate, EmpCostRate, Status, BQUser, IsSub, AutoApproveExpense, HasLinkedFiles) VALUES ('EMP1', 'Jane', 'Smith', 'jane.smith@example.com', 'Consultant', 120.00, 60.00, 'Active', 0, 0, 0, 0);
 INSERT INTO Employee (EmployeeID, EmpFName, EmpLName, EmpEmail, EmpTitle, EmpBillRate, EmpCostRate, Status, BQUser, IsSub, AutoApproveExpense, HasLinkedFiles) VALUES ('EMP2', 'John', 'Doe', 'john.doe@example.com', 'Manager', 150.00, 80.00, 'Active', -1, 0, 0, 0);
 INSERT INTO WebUsers (EmployeeID, Misc1, Password) VALUES ('EMP1', 'WS', '1705ED8CEE97A85C');
