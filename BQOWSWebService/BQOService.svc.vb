@@ -12,7 +12,7 @@ Public Class BQOService
   End Sub
 
   Public Function ValidateUser(ByVal pUserID As String, ByVal pPassword As String, Optional ByVal pBaseUrl As String = "", Optional pDataFileID As String = "") As ValidateUser Implements IBQOService.ValidateUser
-    Dim lFoundMorethan1Fund As Boolean
+    Dim lIsSecurityOn As Boolean
     Dim lErrorString As String = "Login Failed"
     If pUserID Is Nothing OrElse pPassword Is Nothing Then
       Throw New ArgumentNullException()
@@ -46,15 +46,15 @@ Public Class BQOService
 
         lEmpID = GetEmpID(pUserID, lConnx)
         lUser.EmployeeID = HttpUtility.UrlEncode(lEmpID)
-        lFoundMorethan1Fund = BQClassLibrary.GlobalProc.CheckIsSecurityOn(lConnx)
-        If lFoundMorethan1Fund Then
+        lIsSecurityOn = BQClassLibrary.GlobalProc.CheckIsSecurityOn(lConnx)
+        If lIsSecurityOn Then
           lWSSecString = BQClassLibrary.GlobalProc.getTimeEntrySecurity(lEmpID, lConnx)
           lELSecString = BQClassLibrary.GlobalProc.getExpenseLogSecurity(lEmpID, lConnx)
         Else
           lWSSecString = BQClassLibrary.GlobalProc.getDefaultSecuritySettings(EntityType.TimeEntry)
           lELSecString = BQClassLibrary.GlobalProc.getDefaultSecuritySettings(EntityType.ExpenseLog)
         End If
-        lUser.TokenString = lUser.TokenString & Convert.ToInt32(lFoundMorethan1Fund) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lWSSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lELSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+        lUser.TokenString = lUser.TokenString & Convert.ToInt32(lIsSecurityOn) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lWSSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lELSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
         lUser.StatusMessage = "Successful"
         lConnx.Close()
       Else
@@ -86,16 +86,15 @@ Public Class BQOService
         Return lUser
       End If
       Dim lDBServer As String = BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "ServerName", lCurrentBQInisetting)
-      Dim lDBNAme As String = BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "InitialCatalog", lCurrentBQInisetting)
+      Dim lDBName As String = BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "InitialCatalog", lCurrentBQInisetting)
       Dim lDBUserID As String = BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "UID", lCurrentBQInisetting)
       Dim lDBPassword As String = GlobalProc.BQDecrypt(BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "PWD", lCurrentBQInisetting))
-      Dim bUseWinAuth As String = BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "UseWinAuth", lCurrentBQInisetting)  'not require
-      Dim bProdCode As String = GlobalProc.BQDecrypt(BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "ProdCode", lCurrentBQInisetting))
+      Dim lProdCode As String = GlobalProc.BQDecrypt(BQClassLibrary.GlobalProc.ff_GetSettings("APPSETTINGS", "ProdCode", lCurrentBQInisetting))
       Dim lConnectionstring As String = String.Empty
-      lUser.TokenString = HttpUtility.UrlEncode(Encryption.EncryptData(lDBServer), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(Encryption.EncryptData(lDBNAme), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(Encryption.EncryptData(lDBUserID), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(Encryption.EncryptData(lDBPassword), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+      lUser.TokenString = HttpUtility.UrlEncode(Encryption.EncryptData(lDBServer), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(Encryption.EncryptData(lDBName), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(Encryption.EncryptData(lDBUserID), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(Encryption.EncryptData(lDBPassword), System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
 
       lConnectionstring = "Data Source=" & lDBServer & ";" & _
-                                      "Initial Catalog=" & lDBNAme & ";" & _
+                                      "Initial Catalog=" & lDBName & ";" & _
                                       "User ID=" & lDBUserID & ";Password=" & lDBPassword & ";"
       Dim lConnx As New SqlClient.SqlConnection(lConnectionstring)
       Try
@@ -106,32 +105,32 @@ Public Class BQOService
         Return lUser
       End Try
 
-      Dim lUserName As String = String.Empty
-      If BQClassLibrary.GlobalProc.IsWebUser(pUserID, bProdCode, lUserName, lConnx) Then
-        If BQClassLibrary.GlobalProc.IsValidBQPassword(pUserID, pPassword, lUserName, lConnx) Then
+      Dim lMessage As String = String.Empty
+      If BQClassLibrary.GlobalProc.IsWebUser(pUserID, lProdCode, lMessage, lConnx) Then
+        If BQClassLibrary.GlobalProc.IsValidBQPassword(pUserID, pPassword, lMessage, lConnx) Then
           lUser.EmployeeID = HttpUtility.UrlEncode(pUserID)
           Dim lWSSecString As String
           Dim lELSecString As String
 
-          lFoundMorethan1Fund = BQClassLibrary.GlobalProc.CheckIsSecurityOn(lConnx)
-          If lFoundMorethan1Fund Then
+          lIsSecurityOn = BQClassLibrary.GlobalProc.CheckIsSecurityOn(lConnx)
+          If lIsSecurityOn Then
             lWSSecString = BQClassLibrary.GlobalProc.getTimeEntrySecurity(pUserID, lConnx)
             lELSecString = BQClassLibrary.GlobalProc.getExpenseLogSecurity(pUserID, lConnx)
           Else
             lWSSecString = BQClassLibrary.GlobalProc.getDefaultSecuritySettings(EntityType.TimeEntry)
             lELSecString = BQClassLibrary.GlobalProc.getDefaultSecuritySettings(EntityType.ExpenseLog)
           End If
-          lUser.TokenString = lUser.TokenString & Convert.ToInt32(lFoundMorethan1Fund) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lWSSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lELSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
+          lUser.TokenString = lUser.TokenString & Convert.ToInt32(lIsSecurityOn) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lWSSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8) & HttpUtility.UrlEncode(lELSecString, System.Text.Encoding.UTF8) & HttpUtility.UrlEncode("|]", System.Text.Encoding.UTF8)
 
           lUser.StatusMessage = "Successful"
 
         Else
-          lUser.StatusMessage = lUserName
+          lUser.StatusMessage = lMessage
           lUser.TokenString = Nothing
         End If
 
       Else
-        lUser.StatusMessage = lUserName
+        lUser.StatusMessage = lMessage
         lUser.TokenString = Nothing
         lConnx.Close()
         Return lUser
@@ -204,18 +203,18 @@ Public Class BQOService
   Private Function GetEmpID(ByVal strEmail As String, ByVal objConn As SqlClient.SqlConnection) As String
     Dim strReturn As String = String.Empty
     Dim LSQL As String = String.Empty
-    Dim objReader As SqlClient.SqlCommand
+    Dim objCommand As SqlClient.SqlCommand
     Dim objResult As Object
-    objReader = New SqlClient.SqlCommand
+    objCommand = New SqlClient.SqlCommand
     Try
-      With objReader
+      With objCommand
         .Connection = objConn
         .CommandType = CommandType.Text
       End With
       LSQL = "SELECT EmployeeID FROM Employee WHERE EmpEmail=@EmpEmail;"
-      objReader.CommandText = LSQL
-      objReader.Parameters.AddWithValue("@EmpEmail", strEmail)
-      objResult = objReader.ExecuteScalar()
+      objCommand.CommandText = LSQL
+      objCommand.Parameters.AddWithValue("@EmpEmail", strEmail)
+      objResult = objCommand.ExecuteScalar()
       If (objResult Is DBNull.Value) Or (objResult Is Nothing) Then
         strReturn = ""
       Else
@@ -225,7 +224,7 @@ Public Class BQOService
       Throw ex
     Finally
 
-      objReader = Nothing
+      objCommand = Nothing
     End Try
     Return strReturn
   End Function
@@ -238,9 +237,8 @@ Public Class BQOService
     Dim strCon As String
     strCon = ValidateToken(pTokenID, False)
 
-    Dim lblnSecurity As Boolean
     Dim strTokens As String() = GetTokenArray(pTokenID)
-    Activity.isSecurityOn = IIf(CDbl(strTokens(4)) = 1, True, False)
+    Activity.isSecurityOn = CDbl(strTokens(4)) = 1
     Activity.TESecurity = strTokens(5)
     Dim Conn As New SqlClient.SqlConnection(strCon)
     Try
@@ -248,14 +246,14 @@ Public Class BQOService
     Catch ex As Exception
     End Try
 
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       dt = Activity.GetActivity(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objAData = New ActivityData()
           objAData.ActID = (dr("ActivityID").ToString())
           objAData.ActDesc = dr("ActivityDescription").ToString()
-          lblnSecurity = Integer.TryParse(dr("ActivityBillable").ToString(), objAData.ActBillable)
+          Integer.TryParse(dr("ActivityBillable").ToString(), objAData.ActBillable)
           objAData.Message = String.Empty
           objAList.Add(objAData)
         Next
@@ -284,9 +282,8 @@ Public Class BQOService
     Dim strCon As String
     strCon = ValidateToken(pTokenID, False)
 
-    Dim lblnSecurity As Boolean
     Dim strTokens As String() = GetTokenArray(pTokenID)
-    Expense.isSecurityOn = IIf(CDbl(strTokens(4)) = 1, True, False)
+    Expense.isSecurityOn = CDbl(strTokens(4)) = 1
     Expense.ELSecurity = strTokens(6)
     Dim Conn As New SqlClient.SqlConnection(strCon)
     Try
@@ -294,14 +291,14 @@ Public Class BQOService
     Catch ex As Exception
     End Try
 
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       dt = Expense.GetExpense(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objEData = New ExpenseData()
           objEData.ExpID = (dr("ExpID").ToString())
           objEData.ExpDesc = dr("ExpDescription").ToString()
-          lblnSecurity = Short.TryParse(dr("ExpBillable").ToString(), objEData.ExpBillable)
+          Short.TryParse(dr("ExpBillable").ToString(), objEData.ExpBillable)
           objEList.Add(objEData)
         Next
         objEList(0).Message = "Collection Retrieved Successfully"
@@ -329,7 +326,7 @@ Public Class BQOService
     Dim strCon As String
     strCon = ValidateToken(pTokenID, False)
     Dim strTokens As String() = GetTokenArray(pTokenID)
-    Project.isSecurityOn = IIf(CDbl(strTokens(4)) = 1, True, False)
+    Project.isSecurityOn = CDbl(strTokens(4)) = 1
     Project.TESecurity = strTokens(5)
     Project.ELSecurity = strTokens(6)
     Dim Conn As New SqlClient.SqlConnection(strCon)
@@ -338,7 +335,7 @@ Public Class BQOService
     Catch ex As Exception
     End Try
 
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       dt = Project.GetProject(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
@@ -363,7 +360,7 @@ Public Class BQOService
       objProjData.Message = "Authentication Failed"
       objProjList.Add(objProjData)
     End If
-    If (Not Conn Is Nothing) And (Conn.State() = 1) Then
+    If (Not Conn Is Nothing) And (Conn.State = ConnectionState.Open) Then
       Conn.Close()
     End If
     Return objProjList
@@ -383,7 +380,7 @@ Public Class BQOService
     Catch ex As Exception
     End Try
 
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       dt = Employee.GetEmployee(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
@@ -391,9 +388,8 @@ Public Class BQOService
           objEmpData.EmpID = (dr("EmployeeID").ToString())
           objEmpData.EmpLName = dr("EmpLName").ToString()
           objEmpData.EmpFName = dr("EmpFName").ToString()
-          Dim lblnSecurity As Boolean
-          lblnSecurity = Decimal.TryParse(dr("EmpBillRate").ToString(), objEmpData.EmpBillRate)
-          lblnSecurity = Decimal.TryParse(dr("EmpCostRate").ToString(), objEmpData.EmpCostRate)
+          Decimal.TryParse(dr("EmpBillRate").ToString(), objEmpData.EmpBillRate)
+          Decimal.TryParse(dr("EmpCostRate").ToString(), objEmpData.EmpCostRate)
           objEmpList.Add(objEmpData)
         Next
         objEmpList(0).Message = "Collection Retrieved Successfully"
@@ -420,14 +416,12 @@ Public Class BQOService
     Dim strCon As String
     strCon = ValidateToken(pTokenID, False)
     Dim Conn As New SqlClient.SqlConnection(strCon)
-    Dim lblnSecurity As Boolean
-    Dim strTEBillStatus As String = String.Empty
     Try
       Conn.Open()
     Catch ex As Exception
     End Try
 
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       dt = TimeEntry.GetTimeEntry(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
@@ -436,9 +430,9 @@ Public Class BQOService
           objTEData.EmployeeID = (dr("EmployeeID").ToString())
           objTEData.ProjectID = dr("ProjectID").ToString()
           objTEData.ActivityID = dr("ActivityID").ToString()
-          lblnSecurity = Decimal.TryParse(dr("TEHours").ToString(), objTEData.TEHours)
+          Decimal.TryParse(dr("TEHours").ToString(), objTEData.TEHours)
           objTEData.TEDescription = dr("TEDescription").ToString()
-          lblnSecurity = Date.TryParse(dr("TEDate").ToString(), objTEData.TEDate)
+          Date.TryParse(dr("TEDate").ToString(), objTEData.TEDate)
           objTEData.TEBill = dr("TEBill")
           objTEData.TEOT = dr("TEOT")
           Integer.TryParse(dr("TEPosted").ToString(), objTEData.IsApproved)
@@ -470,8 +464,6 @@ Public Class BQOService
     Dim objELData As ExpenseLogData
     Dim objELList As New List(Of ExpenseLogData)
     Dim strCon As String
-    Dim lblnSecurity As Boolean
-    Dim strELBillStatus As String = String.Empty
     strCon = ValidateToken(pTokenID, False)
     Dim Conn As New SqlClient.SqlConnection(strCon)
     Try
@@ -479,21 +471,21 @@ Public Class BQOService
     Catch ex As Exception
     End Try
 
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       dt = ExpenseLog.GetExpenseLog(Conn, pEmployeeID, pLastUpdated, QueryWhereClause())
       If Not dt Is Nothing AndAlso dt.Rows.Count > 0 Then
         For Each dr As DataRow In dt.Rows
           objELData = New ExpenseLogData()
           objELData.ELID = dr("ELID")
-          lblnSecurity = DateTime.TryParse(dr("ELDate").ToString(), objELData.ELDate)
+          DateTime.TryParse(dr("ELDate").ToString(), objELData.ELDate)
           objELData.EmployeeID = (dr("EmployeeID").ToString())
           objELData.ProjectID = dr("ProjectID").ToString()
           objELData.ExpID = dr("ExpID").ToString()
-          lblnSecurity = Decimal.TryParse(dr("ELUnits").ToString(), objELData.ELUnits)
-          lblnSecurity = Decimal.TryParse(dr("ELCost").ToString(), objELData.ELCost)
-          lblnSecurity = Decimal.TryParse(dr("ELCostAmt").ToString(), objELData.ELCostAmt)
-          lblnSecurity = Decimal.TryParse(dr("ELMarkup").ToString(), objELData.ELMarkup)
-          lblnSecurity = Decimal.TryParse(dr("ELChgAmt").ToString(), objELData.ELChgAmt)
+          Decimal.TryParse(dr("ELUnits").ToString(), objELData.ELUnits)
+          Decimal.TryParse(dr("ELCost").ToString(), objELData.ELCost)
+          Decimal.TryParse(dr("ELCostAmt").ToString(), objELData.ELCostAmt)
+          Decimal.TryParse(dr("ELMarkup").ToString(), objELData.ELMarkup)
+          Decimal.TryParse(dr("ELChgAmt").ToString(), objELData.ELChgAmt)
           objELData.ELDescription = dr("ELDescription").ToString()
           objELData.ELBillable = CInt(dr("ELbillable")) <> 0
           Integer.TryParse(dr("ELPosted").ToString(), objELData.IsApproved)
@@ -524,14 +516,13 @@ Public Class BQOService
     Dim strsql As String
 
     strCon = ValidateToken(pTokenID, False)
-    Dim requestAddress As String = WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.ToString()
     Dim Conn As New SqlClient.SqlConnection(strCon)
     Try
       Conn.Open()
     Catch ex As Exception
     End Try
     Dim cmdObject As New SqlClient.SqlCommand
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       With cmdObject
         .Connection = Conn
         .CommandType = CommandType.Text
@@ -636,17 +627,15 @@ Public Class BQOService
     Dim returnList As New List(Of ReturnStatus)
     Dim strCon As String
     Dim strsql As String
-    Dim lblnSecurity As Boolean
 
     strCon = ValidateToken(pTokenID, False)
-    Dim requestAddress As String = WebOperationContext.Current.IncomingRequest.UriTemplateMatch.RequestUri.ToString()
     Dim Conn As New SqlClient.SqlConnection(strCon)
     Try
       Conn.Open()
     Catch ex As Exception
     End Try
     Dim cmdObject As New SqlClient.SqlCommand
-    If (Conn.State() = 1) Then
+    If (Conn.State = ConnectionState.Open) Then
       With cmdObject
         .Connection = Conn
         .CommandType = CommandType.Text
@@ -677,13 +666,13 @@ Public Class BQOService
               lExpenseEntry.Description = (pExpenseEntryList(iCnt).ELDescription)
               lExpenseEntry.Units = (pExpenseEntryList(iCnt).ELUnits)
               lExpenseEntry.ELDate = (pExpenseEntryList(iCnt).ELDate)
-              lExpenseEntry.ELChargrAmt = (pExpenseEntryList(iCnt).ELChgAmt)
+              lExpenseEntry.ELChargeAmt = (pExpenseEntryList(iCnt).ELChgAmt)
               lExpenseEntry.ELDate = (pExpenseEntryList(iCnt).ELDate)
-              lExpenseEntry.ELChargrAmt = pExpenseEntryList(iCnt).ELChgAmt
-              lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELUnits.ToString(), lExpenseEntry.Units)
-              lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELCost.ToString(), lExpenseEntry.ELCost)
-              lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELMarkup.ToString(), lExpenseEntry.Markup)
-              lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELChgAmt.ToString(), lExpenseEntry.ELChargrAmt)
+              lExpenseEntry.ELChargeAmt = pExpenseEntryList(iCnt).ELChgAmt
+              Decimal.TryParse(pExpenseEntryList(iCnt).ELUnits.ToString(), lExpenseEntry.Units)
+              Decimal.TryParse(pExpenseEntryList(iCnt).ELCost.ToString(), lExpenseEntry.ELCost)
+              Decimal.TryParse(pExpenseEntryList(iCnt).ELMarkup.ToString(), lExpenseEntry.Markup)
+              Decimal.TryParse(pExpenseEntryList(iCnt).ELChgAmt.ToString(), lExpenseEntry.ELChargeAmt)
 
               lExpenseEntry.Billable = pExpenseEntryList(iCnt).ELBillable
               lExpenseEntry.EmployeeTable = lExpenseEntry.GetDataTable(Conn, "Select Employee.* from Employee WHERE Employee.EmployeeID='" & Replace(lExpenseEntry.EmployeeID, "'", "''") & "'", 0, 0, 0, True)
@@ -715,11 +704,11 @@ Public Class BQOService
                 lExpenseEntry.Description = (pExpenseEntryList(iCnt).ELDescription)
                 lExpenseEntry.Units = (pExpenseEntryList(iCnt).ELUnits)
                 lExpenseEntry.ELDate = (pExpenseEntryList(iCnt).ELDate)
-                lExpenseEntry.ELChargrAmt = pExpenseEntryList(iCnt).ELChgAmt
-                lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELUnits.ToString(), lExpenseEntry.Units)
-                lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELCost.ToString(), lExpenseEntry.ELCost)
-                lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELMarkup.ToString(), lExpenseEntry.Markup)
-                lblnSecurity = Decimal.TryParse(pExpenseEntryList(iCnt).ELChgAmt.ToString(), lExpenseEntry.ELChargrAmt)
+                lExpenseEntry.ELChargeAmt = pExpenseEntryList(iCnt).ELChgAmt
+                Decimal.TryParse(pExpenseEntryList(iCnt).ELUnits.ToString(), lExpenseEntry.Units)
+                Decimal.TryParse(pExpenseEntryList(iCnt).ELCost.ToString(), lExpenseEntry.ELCost)
+                Decimal.TryParse(pExpenseEntryList(iCnt).ELMarkup.ToString(), lExpenseEntry.Markup)
+                Decimal.TryParse(pExpenseEntryList(iCnt).ELChgAmt.ToString(), lExpenseEntry.ELChargeAmt)
                 lExpenseEntry.Billable = (pExpenseEntryList(iCnt).ELBillable)
                 lExpenseEntry.EmployeeTable = lExpenseEntry.GetDataTable(Conn, "Select Employee.* from Employee WHERE Employee.EmployeeID='" & Replace(lExpenseEntry.EmployeeID, "'", "''") & "'", 0, 0, 0, True)
                 lExpenseEntry.ProjectTable = lExpenseEntry.GetDataTable(Conn, "Select Project.* from Project WHERE Project.ProjectID='" & Replace(lExpenseEntry.ProjectID, "'", "''") & "'", 0, 0, 0, True)

@@ -20,7 +20,7 @@ Namespace BQExpenseLog
         Public Property ELDate As Date
         Public Property ELCost As Decimal
         Public Property Markup As Decimal
-        Public Property ELChargrAmt As Decimal
+        Public Property ELChargeAmt As Decimal
         Public Property Billable As Boolean
         Public Property ELBilled As String = String.Empty
         Public Property EmployeeTable As DataTable
@@ -36,7 +36,7 @@ Namespace BQExpenseLog
             'Cost from the expense when none is given; charge amount from cost and markup (percent) when none is given
             Dim decCost As Decimal = If(ELCost <> 0, ELCost, CDec(gf_GetTableValue(ExpenseTable, "ExpCost", 0D)))
             Dim decCostAmt As Decimal = Units * decCost
-            Dim decChgAmt As Decimal = If(ELChargrAmt <> 0, ELChargrAmt, decCostAmt * (1 + Markup / 100))
+            Dim decChgAmt As Decimal = If(ELChargeAmt <> 0, ELChargeAmt, decCostAmt * (1 + Markup / 100))
             'Approved at once when the employee or the project approves expenses automatically
             Dim bolApproved As Boolean = CInt(gf_GetTableValue(EmployeeTable, "AutoApproveExpense", 0)) <> 0 _
                                          OrElse CInt(gf_GetTableValue(ProjectTable, "AutoApproveEL", 0)) <> 0
@@ -106,7 +106,7 @@ Namespace BQExpenseLog
                 Units = If(IsDBNull(.Item("ELUnits")), 0D, .Item("ELUnits"))
                 ELCost = If(IsDBNull(.Item("ELCost")), 0D, .Item("ELCost"))
                 Markup = If(IsDBNull(.Item("ELMarkup")), 0D, .Item("ELMarkup"))
-                ELChargrAmt = If(IsDBNull(.Item("ELChgAmt")), 0D, .Item("ELChgAmt"))
+                ELChargeAmt = If(IsDBNull(.Item("ELChgAmt")), 0D, .Item("ELChgAmt"))
                 ELDate = If(IsDBNull(.Item("ELDate")), Date.MinValue, .Item("ELDate"))
                 Billable = If(IsDBNull(.Item("ELBillable")), False, CInt(.Item("ELBillable")) <> 0)
                 ELBilled = .Item("ELBilled").ToString()
