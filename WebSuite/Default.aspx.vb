@@ -217,9 +217,9 @@ Public Class Mobile_Default
         ' every permission allowed.
         ReDim byApplicationSecurity(23)
         For liIndex = 0 To byApplicationSecurity.Length - 1
-            byApplicationSecurity(liIndex) = CType("1", Byte)
+            byApplicationSecurity(liIndex) = 1
         Next liIndex
-        lsSecuritySetting = gf_GetSecuritySettings(8, UID, Session("cnGlobal"), True)
+        lsSecuritySetting = gf_GetSecuritySettings(BQClassLibrary.EntityType.TimeEntry, UID, Session("cnGlobal"), True)
         ' One Replace pass fills only every other empty field in a run, because its matches cannot
         ' overlap: "|||" becomes "|1||" after one pass and "|1|1|" after two. Each empty field
         ' becomes 1, which means allowed.
@@ -235,12 +235,12 @@ Public Class Mobile_Default
         ' Step 2 reads one character per field, so every field must be a single digit with a
         ' single pipe between fields. For example, "1|0|1" gives slots 0, 1 and 2 the values 1, 0
         ' and 1.
-        For i = 0 To CType(Len(Trim(lsSecuritySetting)) - 1, Short) Step 2
+        For i = 0 To Len(Trim(lsSecuritySetting)) - 1 Step 2
             Try
                 ' The slot is reset to 1 so that a character that fails to convert to Byte leaves
                 ' the permission allowed. Both writes sit in Try, so fields past the end of the
                 ' array are silently ignored.
-                byApplicationSecurity(liIndex) = CType("1", Byte)
+                byApplicationSecurity(liIndex) = 1
 
             Catch
             End Try
@@ -325,7 +325,7 @@ Public Class Mobile_Default
         ' nothing here sets it to True.
         ReDim byUserSecurity(4)
         For liIndex = 0 To byUserSecurity.Length - 1
-            byUserSecurity(liIndex) = CType("1", Byte)
+            byUserSecurity(liIndex) = 1
         Next liIndex
         lsSecuritySetting = gf_GetSecuritySettings(31, UID, Session("cnGlobal"), True)
         lsSecuritySetting = lsSecuritySetting.Replace("||", "|1|").Replace("||", "|1|").Replace("||", "|1|")
@@ -336,9 +336,9 @@ Public Class Mobile_Default
 
 
         liIndex = 0
-        For i = 0 To CType(Len(Trim(lsSecuritySetting)) - 1, Short) Step 2
+        For i = 0 To Len(Trim(lsSecuritySetting)) - 1 Step 2
             Try
-                byUserSecurity(liIndex) = CType("1", Byte)
+                byUserSecurity(liIndex) = 1
 
             Catch
             End Try
@@ -399,16 +399,16 @@ Public Class Mobile_Default
         ' There are 28 slots, all preset to 1. liCounter starts at 0 as the default for Short.
         ReDim byApplicationSecurity(27)
         For liIndex = 0 To byApplicationSecurity.Length - 1
-            byApplicationSecurity(liIndex) = CType("1", Byte)
+            byApplicationSecurity(liIndex) = 1
         Next liIndex
-        lsSecuritySetting = gf_GetSecuritySettings(10, UID, Session("cnGlobal"), True)
+        lsSecuritySetting = gf_GetSecuritySettings(BQClassLibrary.EntityType.ExpenseLog, UID, Session("cnGlobal"), True)
         lsSecuritySetting = lsSecuritySetting.Replace("||", "|1|").Replace("||", "|1|").Replace("||", "|1|")
 
         ' Unlike the time-card parse, no leading pipe is stripped here. The digits must sit at
         ' even offsets of the string exactly as it is returned.
-        For liIndex = 0 To CType(Len(Trim(lsSecuritySetting)) - 1, Short) Step 2
+        For liIndex = 0 To Len(Trim(lsSecuritySetting)) - 1 Step 2
             Try
-                byApplicationSecurity(liCounter) = CType("1", Byte)
+                byApplicationSecurity(liCounter) = 1
 
             Catch ex As Exception
             End Try

@@ -159,7 +159,7 @@ Inherits System.Web.UI.Page
         ls_Script = "<script language=Javascript> var Wnd=window.open('../FileAttach/UploadFile.aspx?ID=" + ViewState("Temp_MessageID").ToString
         ' The attach page files the upload under the temporary GUID with type 16. Sending looks it
         ' up again by that GUID.
-        ls_Script = ls_Script + "&Type=" + CStr(16) + "'" 'type 16 represent message
+        ls_Script = ls_Script + "&Type=16'" 'type 16 represent message
         If ViewState("Temp_MessageID").ToString <> "" Then
             ClientScript.RegisterClientScriptBlock(GetType(Message_MessageCompose), "MyWin", ls_Script + ",'FileAttach','status=0,top=200,left=300,toolbar=0,height=430,scrollbars=1,resizable=1, width=630');Wnd.focus()</script>")
         End If
@@ -202,7 +202,7 @@ Inherits System.Web.UI.Page
             txtEmployeeIDS.Text = "Select recipient(s)"
             ' Resets the selection counter to match the freshly bound grid, where every box is
             ' unticked.
-            CountHiddenField.Value = CStr(0)
+            CountHiddenField.Value = "0"
 
             'text to value
 
@@ -442,7 +442,7 @@ Inherits System.Web.UI.Page
                                 ls_MessageFilePath += gf_AppendSQLInsertString(ls_MessageID.ToString(), "GUID", Session("gs_DataProvider")) & ","  'Link new record ID 
                                 ' Entry type 16 must match the Type passed to UploadFile.aspx when
                                 ' the file was first attached.
-                                ls_MessageFilePath += gf_AppendSQLInsertString(CStr(16), "Number", Session("gs_DataProvider")) & "," 'Entry type
+                                ls_MessageFilePath += gf_AppendSQLInsertString("16", "Number", Session("gs_DataProvider")) & "," 'Entry type
 
                                 ls_MessageFilePath += gf_AppendSQLInsertString(lds_RowAttach("FileURL"), "String", Session("gs_DataProvider")) & "," 'FileURL
                                 ls_MessageFilePath += gf_AppendSQLInsertString(lds_RowAttach("Description"), "String", Session("gs_DataProvider")) & "," 'Description
@@ -520,7 +520,7 @@ Inherits System.Web.UI.Page
         Session("giMS_AllowDelete") = True
 
         For lb_Count = 0 To 3
-            lbytPermision(lb_Count) = CType("1", Byte)
+            lbytPermision(lb_Count) = 1
         Next
 
         'Default Security for a user is ON
@@ -534,7 +534,7 @@ Inherits System.Web.UI.Page
         ' Flags are single characters at even offsets between "|" separators. Only positions 0 to
         ' 3 fit the array. A fifth flag, or a character that won't convert to Byte, throws inside
         ' the Try and is dropped, so that position keeps its default of 1.
-        For lb_Count = 0 To CType(Len(Trim(ls_SecuritySettings)) - 1, Short) Step 2
+        For lb_Count = 0 To Len(Trim(ls_SecuritySettings)) - 1 Step 2
             Try
                 lbytPermision(li) = ls_SecuritySettings.Substring(lb_Count, 1) 'Get Permission from Security Settings
             Catch

@@ -271,7 +271,7 @@ Public Class mAddEditEL
             Next iColumn
 
             'Get security settings for user
-            sSecuritySetting = mdlGProc.gf_GetSecuritySettings(10, UID, CType(Session("cnGlobal"), OleDb.OleDbConnection), True)
+            sSecuritySetting = mdlGProc.gf_GetSecuritySettings(BQClassLibrary.EntityType.ExpenseLog, UID, CType(Session("cnGlobal"), OleDb.OleDbConnection), True)
 
             'replace all empty settings with 1
             sSecuritySetting = sSecuritySetting.Replace("||", "|1|")
@@ -573,8 +573,8 @@ Public Class mAddEditEL
 
         dateChargeDate = mdlGProc.gf_ConvertDateToString(ddDay.SelectedValue, ddMonth.SelectedValue, ddYear.SelectedValue)
         strEmpID = Session("gs_UserID")
-        strProjID = CStr(Split(ddProjID.SelectedValue, " |. ")(0))
-        strExpID = CStr(Split(ddExpID.SelectedValue, " |. ")(0))
+        strProjID = Split(ddProjID.SelectedValue, " |. ")(0)
+        strExpID = Split(ddExpID.SelectedValue, " |. ")(0)
 
         If strEmpID = "" Or strProjID = "" Or strExpID = "" Then
             fp_Save = False
@@ -615,7 +615,7 @@ Public Class mAddEditEL
         strUnits = txtUnits.Text.Trim
         If strUnits = "" Then strUnits = "1"
 
-        dblExpenseUnits = CType(mdlGProc.gf_ConvertUSNumToGlobalDecimal(strUnits), Decimal)
+        dblExpenseUnits = mdlGProc.gf_ConvertUSNumToGlobalDecimal(strUnits)
 
 
         strMarkup = txtMU.Text.Trim
@@ -628,7 +628,7 @@ Public Class mAddEditEL
             'bug in convert date from excel 2007 to 2003 if user enetered 1 it returns 1/1/2008 this sometimes causes app to crash
             'so only covert if changed
             If Session("PreviousMarkUP") <> strMarkup Then
-                dblExpenseMarkUP = CType(mdlGProc.gf_ConvertUSNumToGlobalDecimal(txtMU.Text.Trim), Decimal)
+                dblExpenseMarkUP = mdlGProc.gf_ConvertUSNumToGlobalDecimal(txtMU.Text.Trim)
                 dblExpenseReturnCharge = dblExpenseMarkUP
             Else
                 strMarkupSQL = "SELECT ExpMarkup FROM Expense WHERE ExpID = '" & ff_QuoteSql(strExpID) & "';"
@@ -903,7 +903,7 @@ Public Class mAddEditEL
         End If
 
         If pCost <> "" Then
-            udcExpenseLog.ELCost = CType(mdlGProc.gf_ConvertUSNumToGlobalDecimal(pCost), Decimal)
+            udcExpenseLog.ELCost = mdlGProc.gf_ConvertUSNumToGlobalDecimal(pCost)
         Else
             If IsDBNull(udcExpenseLog.ExpenseTable.Rows(0).Item("ExpCost")) OrElse udcExpenseLog.ExpenseTable.Rows(0).Item("ExpCost") = 0 Then
                 rtnMessage = "The highlighted items have zero cost value. Please enter the approporiate cost value."
@@ -914,7 +914,7 @@ Public Class mAddEditEL
             End If
         End If
 
-        udcExpenseLog.Markup = CType(mdlGProc.gf_ConvertUSNumToGlobalDecimal(pELMarkUp), Decimal)
+        udcExpenseLog.Markup = mdlGProc.gf_ConvertUSNumToGlobalDecimal(pELMarkUp)
 
 
         udcExpenseLog.ELDate = CDate("#" & pDate & "#")
@@ -1111,7 +1111,7 @@ Public Class mAddEditEL
         End If
 
         If pCost <> "" Then
-            udcExpenseLog.ELCost = CType(mdlGProc.gf_ConvertUSNumToGlobalDecimal(pCost), Decimal)
+            udcExpenseLog.ELCost = mdlGProc.gf_ConvertUSNumToGlobalDecimal(pCost)
         Else
             If IsDBNull(udcExpenseLog.ExpenseTable.Rows(0).Item("ExpCost")) OrElse udcExpenseLog.ExpenseTable.Rows(0).Item("ExpCost") = 0 Then
                 rtnMessage = "The highlighted items have zero cost value. Please enter the approporiate cost value."
@@ -1131,7 +1131,7 @@ Public Class mAddEditEL
         End If
 
 
-        udcExpenseLog.Markup = CType(mdlGProc.gf_ConvertUSNumToGlobalDecimal(pELMarkUp), Decimal)
+        udcExpenseLog.Markup = mdlGProc.gf_ConvertUSNumToGlobalDecimal(pELMarkUp)
 
 
         udcExpenseLog.ApprovedBy = UCase(Session("gs_UserID"))

@@ -47,7 +47,7 @@ Partial Public Class mDelete
         Else
             lsTE = New BQWS_TimeEntry.TimeEntry(Session("cnGlobal"), BQWS_DataBaseType.SQL)
         End If
-        Call lsTE.DeleteTimeEntry(CObj(iTEDeleteID))
+        Call lsTE.DeleteTimeEntry(iTEDeleteID)
 
         If (lsTE.ReturnMessage.ToUpper = "DATA DELETED SUCCESSFULLY.") Then
             Call gf_DeleteFromWorkFlow(iTEDeleteID, True, Nothing, BQWS_SrvcTypes.TimeTracking)
@@ -64,7 +64,6 @@ Partial Public Class mDelete
         iELDeleteID = Request.QueryString.Get("ID")
         If gf_ExecuteQueryScalar("SELECT COUNT(*) FROM ExpenseLog WHERE ELID = ? AND EmployeeID = ?", Session("cnGlobal"), New Guid(iELDeleteID), Session("gs_UserID")) = "0" Then lblMessage.Text = "This entry cannot be deleted." : Exit Sub
 
-        iResult = 0
         iResult = gf_DeleteRecord(iELDeleteID, "GUID", "ELID", "ExpenseLog", Session("gs_DataProvider"), CType(Session("cnGlobal"), OleDb.OleDbConnection))
         If iResult = 0 Then
             Call gf_DeleteFromWorkFlow(iELDeleteID, True, Nothing, BQWS_SrvcTypes.ExpenseLog)

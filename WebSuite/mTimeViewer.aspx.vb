@@ -48,11 +48,11 @@ Partial Class Mobile_mTimeViewer
         'Determine DB type: Access or SQL
         If UCase(Session("gs_DataProvider")) = "SQL" Then
             'SQL format
-            GetDateFilter = "TEDate BETWEEN '" & gf_ConvertDateToISOFormat(CDate(dStartDate)) & "' AND '" & gf_ConvertDateToISOFormat(CDate(dEndDate)) & "'"
+            GetDateFilter = "TEDate BETWEEN '" & gf_ConvertDateToISOFormat(dStartDate) & "' AND '" & gf_ConvertDateToISOFormat(dEndDate) & "'"
         Else
             ' Non-SQL providers get date literals wrapped in # and written in US order. The SQL
             ' branch uses quoted ISO strings instead.
-            GetDateFilter = "TEDate BETWEEN #" & MakeUSDATE(CDate(dStartDate), False) & "# AND #" & MakeUSDATE(CDate(dEndDate), False) & "#"
+            GetDateFilter = "TEDate BETWEEN #" & MakeUSDATE(dStartDate, False) & "# AND #" & MakeUSDATE(dEndDate, False) & "#"
         End If
 
     End Function
@@ -269,7 +269,7 @@ Partial Class Mobile_mTimeViewer
             bySettingArray(intCol) = "1"
         Next
 
-        strSecuritySettings = gf_GetSecuritySettings(8, UID, Session("cnGlobal"), True)
+        strSecuritySettings = gf_GetSecuritySettings(BQClassLibrary.EntityType.TimeEntry, UID, Session("cnGlobal"), True)
 
         'Replace old delimiter with | and empty with 1
         strSecuritySettings = strSecuritySettings.Replace("||", "|1|").Replace("||", "|1|").Replace("||", "|1|")

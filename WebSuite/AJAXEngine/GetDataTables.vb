@@ -31,13 +31,13 @@ Namespace AJAXEngine
                 Case BQWS_TableName.Projects
                     strSQL = "SELECT " & ProjectFieldNames & " AS ID FROM Project WHERE " & _
                              If(pStatus = BQWS_Status.All, "1 = 1", "ISNULL(ProjectStatus, 'Active') " & If(pStatus = BQWS_Status.Active, "=", "<>") & " 'Active'")
-                    strKey = "Project.ProjectID" : iControlType = 1
+                    strKey = "Project.ProjectID" : iControlType = BQWS_EmployeeControlType.Project
                 Case BQWS_TableName.Activities
                     strSQL = "SELECT ActivityID + ' |. ' + ActivityDescription + ' |. ' + (CASE WHEN ActivityBillable = '-1' THEN 'B' ELSE 'NB' END) AS ID FROM Activity WHERE " & StatusFilter(pStatus)
-                    strKey = "Activity.ActivityID" : iControlType = 2
+                    strKey = "Activity.ActivityID" : iControlType = BQWS_EmployeeControlType.Activity
                 Case BQWS_TableName.Expenses
                     strSQL = "SELECT Expense.ExpID + ' |. ' + Expense.ExpDescription + ' |. ' + (CASE WHEN Expense.ExpBillable= '-1' THEN 'B' ELSE 'NB' END)  + ' |. ' + cast(ExpCost as varchar) + ' |. ' + cast(ExpMarkUp as varchar)  + ' |. ' + (CASE WHEN Expense.Reimbursable= '-1' THEN 'R' ELSE 'NR' END) as ID FROM Expense WHERE " & StatusFilter(pStatus)
-                    strKey = "Expense.ExpID" : iControlType = 3
+                    strKey = "Expense.ExpID" : iControlType = BQWS_EmployeeControlType.Expense
                 Case Else
                     Return Nothing
             End Select
