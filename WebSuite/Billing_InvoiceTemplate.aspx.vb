@@ -40,24 +40,24 @@ Partial Public Class Billing_InvoiceTemplate
             Dim dirs As String() = Directory.GetDirectories(fs_InvoiceDir)
             For Each str In dirs
 
-                Dim node1 As New TreeNode
+                Dim folderNode As New TreeNode
 
-                node1.SelectAction = TreeNodeSelectAction.SelectExpand
-                node1.Text = Path.GetFileName(str)
-                node1.Value = Path.GetFileName(str)
-                node1.Expanded = False
-                node1.PopulateOnDemand = True
+                folderNode.SelectAction = TreeNodeSelectAction.SelectExpand
+                folderNode.Text = Path.GetFileName(str)
+                folderNode.Value = Path.GetFileName(str)
+                folderNode.Expanded = False
+                folderNode.PopulateOnDemand = True
 
-                Parentnode.ChildNodes.Add(node1)
+                Parentnode.ChildNodes.Add(folderNode)
                 If Me.ViewState("FolderName") = Path.GetFileName(str) Then
-                    node1.Selected = True
+                    folderNode.Selected = True
                     ' The children are filled here, so populating on demand is turned off first:
                     ' on Mono the first use of ChildNodes already raises TreeNodePopulate.
-                    node1.PopulateOnDemand = False
-                    ' This reads tv.SelectedNode, so node1 must be marked selected before the
+                    folderNode.PopulateOnDemand = False
+                    ' This reads tv.SelectedNode, so folderNode must be marked selected before the
                     ' call.
                     fp_CustomTreeNodePopulate()
-                    node1.Expanded = True
+                    folderNode.Expanded = True
 
                 End If
 
@@ -99,19 +99,18 @@ Partial Public Class Billing_InvoiceTemplate
         Try
 
 
-            Dim fi_Parent As New TreeNode
-            fi_Parent = e.Node
+            Dim parentNode As TreeNode = e.Node
             Dim fs_ChildFullPath As String = fs_InvoiceDir & ("\") & e.Node.Text
             If Directory.Exists(fs_ChildFullPath) Then
-                For Each str2 As String In Directory.GetFiles(fs_ChildFullPath & ("\"), "*.rpc")
-                    Dim node5 As New TreeNode
-                    node5.SelectAction = TreeNodeSelectAction.Select
-                    node5.Text = Path.GetFileName(str2)
+                For Each filePath As String In Directory.GetFiles(fs_ChildFullPath & ("\"), "*.rpc")
+                    Dim fileNode As New TreeNode
+                    fileNode.SelectAction = TreeNodeSelectAction.Select
+                    fileNode.Text = Path.GetFileName(filePath)
                     ' "%" is stored as "%25" so the ValuePath can be used as a URL. Text keeps the
                     ' real name.
-                    node5.Value = Path.GetFileName(str2.Replace("%", "%25"))
-                    node5.PopulateOnDemand = False
-                    fi_Parent.ChildNodes.Add(node5)
+                    fileNode.Value = Path.GetFileName(filePath.Replace("%", "%25"))
+                    fileNode.PopulateOnDemand = False
+                    parentNode.ChildNodes.Add(fileNode)
                 Next
             End If
         Catch ex As Exception
@@ -122,26 +121,25 @@ Partial Public Class Billing_InvoiceTemplate
     Protected Sub fp_CustomTreeNodePopulate()
         fs_InvoiceDir = Session("InvoicesPath")
         Try
-            Dim fi_Parent As New TreeNode
-            fi_Parent = tv.SelectedNode
+            Dim parentNode As TreeNode = tv.SelectedNode
             Dim fs_ChildFullPath As String = fs_InvoiceDir & ("\") & tv.SelectedNode.Text
             If Directory.Exists(fs_ChildFullPath) Then
-                For Each str2 As String In Directory.GetFiles(fs_ChildFullPath & ("\"), "*.rpc")
-                    Dim node5 As New TreeNode
+                For Each filePath As String In Directory.GetFiles(fs_ChildFullPath & ("\"), "*.rpc")
+                    Dim fileNode As New TreeNode
 
-                    node5.SelectAction = TreeNodeSelectAction.Select
-                    node5.Text = Path.GetFileName(str2)
-                    node5.Value = Path.GetFileName(str2.Replace("%", "%25"))
-                    node5.PopulateOnDemand = False
-                    fi_Parent.ChildNodes.Add(node5)
+                    fileNode.SelectAction = TreeNodeSelectAction.Select
+                    fileNode.Text = Path.GetFileName(filePath)
+                    fileNode.Value = Path.GetFileName(filePath.Replace("%", "%25"))
+                    fileNode.PopulateOnDemand = False
+                    parentNode.ChildNodes.Add(fileNode)
 
 
                     ' Only an exact file name match is preselected.
-                    If Me.ViewState("FileName") = Path.GetFileName(str2) Then
-                        node5.Selected = True
-                        ImageButton1.ImageUrl = "../" & node5.ValuePath.Replace(".rpc", ".jpg")
+                    If Me.ViewState("FileName") = Path.GetFileName(filePath) Then
+                        fileNode.Selected = True
+                        ImageButton1.ImageUrl = "../" & fileNode.ValuePath.Replace(".rpc", ".jpg")
                         ImageButton1.Width = "820"
-                        ImageButton1.OnClientClick = "javascript:var Nwnd=window.open('../" & HttpUtility.JavaScriptStringEncode(node5.ValuePath.Replace(".rpc", ".jpg")) & "','InvoiceTempalte','status=0,top=0,left=0,toolbar=0,scrollbars=1,resizable=1');Nwnd.focus();return false;"
+                        ImageButton1.OnClientClick = "javascript:var Nwnd=window.open('../" & HttpUtility.JavaScriptStringEncode(fileNode.ValuePath.Replace(".rpc", ".jpg")) & "','InvoiceTempalte','status=0,top=0,left=0,toolbar=0,scrollbars=1,resizable=1');Nwnd.focus();return false;"
 
                     End If
 

@@ -64,7 +64,7 @@ Public Class Mobile_Default
             Session("gs_InitialCatalog") = ff_GetSettings("APPSETTINGS", "InitialCatalog", System.Web.HttpContext.Current.Session("gs_SettingPath"))
 
             gp_SetCultureSessions()
-            gs_InitializeGlobilization()
+            gs_InitializeGlobalization()
 
         End If
 

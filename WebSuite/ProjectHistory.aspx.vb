@@ -18,7 +18,7 @@ Partial Public Class ProjectHistory
     ''' instance alone; each sort flips it for everybody.
     ''' </summary>
     Shared fb_toggle As Boolean
-    Public _dsVendorBillsAndPruchaseOrder As New DataSet
+    Public _dsVendorBillsAndPurchaseOrder As New DataSet
     Private fi_TotalRows As Integer
     Private fi_SortVisited As Short = 0
 
@@ -409,14 +409,14 @@ Partial Public Class ProjectHistory
             GetVendorBillsAndPurchaseOrders()
             grdProjectHistory.DataSource = Nothing
 
-            fp_MakeGridColumns(Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder"))
+            fp_MakeGridColumns(Me._dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder"))
 
-            Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
+            Me._dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
 
             '6/28/2010 - Added logic for sorting.
             Session.Item("TotAmt") = 0
-            If Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder") IsNot Nothing Then
-                Dim ldv_view As New DataView(Me._dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder"))
+            If Me._dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder") IsNot Nothing Then
+                Dim ldv_view As New DataView(Me._dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder"))
 
                 'Handle sorting grid
                 ldv_view.Sort = "PO Number, PO Date"
@@ -444,14 +444,14 @@ Partial Public Class ProjectHistory
             GetVendorBillsAndPurchaseOrders()
             grdProjectHistory.DataSource = Nothing
 
-            fp_MakeGridColumns(Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills"))
+            fp_MakeGridColumns(Me._dsVendorBillsAndPurchaseOrder.Tables("VendorBills"))
 
-            Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
+            Me._dsVendorBillsAndPurchaseOrder.Tables("VendorBills").DefaultView.RowFilter() = "ProjectID='" & Session.Item("ProjectID").ToString.Trim().Replace("'", "''") & "'"
 
             '6/28/2010 - Added logic for sorting.
             Session.Item("TotAmt") = 0
-            If Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills") IsNot Nothing Then
-                Dim ldv_view As New DataView(Me._dsVendorBillsAndPruchaseOrder.Tables("VendorBills"))
+            If Me._dsVendorBillsAndPurchaseOrder.Tables("VendorBills") IsNot Nothing Then
+                Dim ldv_view As New DataView(Me._dsVendorBillsAndPurchaseOrder.Tables("VendorBills"))
 
                 'Handle sorting grid
                 ldv_view.Sort = "Bill Number, Bill Date"
@@ -490,7 +490,7 @@ Partial Public Class ProjectHistory
         Dim ldr_VendorBills As DataRow
 
         'clear out all tables if they already exist
-        _dsVendorBillsAndPruchaseOrder.Tables.Clear()
+        _dsVendorBillsAndPurchaseOrder.Tables.Clear()
 
         '6/24/2010 - Modified purchase order querystring to include PODate, PONumber and PONumber - PODate as Description.
 
@@ -517,9 +517,9 @@ Partial Public Class ProjectHistory
         lda_GetPurchaseOrderDetailData.Fill(ldt_temp)
 
         'add table to ds
-        _dsVendorBillsAndPruchaseOrder.Tables.Add(ldt_temp)
+        _dsVendorBillsAndPurchaseOrder.Tables.Add(ldt_temp)
         ' Tables(0) is the table just added, as the collection was cleared above.
-        _dsVendorBillsAndPruchaseOrder.Tables(0).TableName = "PurchaseOrder"
+        _dsVendorBillsAndPurchaseOrder.Tables(0).TableName = "PurchaseOrder"
 
         ldt_temp = Nothing
         lda_GetPurchaseOrderDetailData.Dispose()
@@ -531,9 +531,9 @@ Partial Public Class ProjectHistory
         ldt_PODetailReceived = gf_GetDataTable(CType(Session.Item("cnGlobal"), OleDbConnection), ls_sql, 1, fi_TotalRows, 10, True)
 
         '20100225 - added false because SQL table names case sensitive YES while others values are NO and field names were getting set as upper case
-        _dsVendorBillsAndPruchaseOrder.CaseSensitive = False
+        _dsVendorBillsAndPurchaseOrder.CaseSensitive = False
         'Add the columns to dataset for Purchase Order status and units received
-        For Each ldr_Row In _dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").Rows
+        For Each ldr_Row In _dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder").Rows
             Dim ldr_temp2 As DataRow
             Dim Total As Decimal = 0
             For Each ldr_temp2 In ldt_PODetailReceived.Select("PODetailID='" & ldr_Row("PODetailID").ToString & "'")
@@ -570,12 +570,12 @@ Partial Public Class ProjectHistory
         Dim prow As DataRow
 
         'Now add POs with the same PO number to the datatable as one PO
-        For Each ldr_Row In _dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").DefaultView.ToTable(True, "ProjectID", "PONumber").Rows
+        For Each ldr_Row In _dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder").DefaultView.ToTable(True, "ProjectID", "PONumber").Rows
             prow = pt.NewRow
             prow("UR") = 0
             prow("Units") = 0
             prow("Amount") = 0
-            For Each ldr_pd In _dsVendorBillsAndPruchaseOrder.Tables("PurchaseOrder").Select("ProjectID='" & ldr_Row("ProjectID").ToString.Replace("'", "''") & "' AND PONumber='" & ldr_Row("PONumber").ToString.Replace("'", "''") & "'")
+            For Each ldr_pd In _dsVendorBillsAndPurchaseOrder.Tables("PurchaseOrder").Select("ProjectID='" & ldr_Row("ProjectID").ToString.Replace("'", "''") & "' AND PONumber='" & ldr_Row("PONumber").ToString.Replace("'", "''") & "'")
                 prow("Units") += Decimal.Parse(ldr_pd("Units").ToString)
                 prow("UR") += Decimal.Parse(ldr_pd("UR").ToString)
                 prow("Amount") += Decimal.Parse(ldr_pd("Amount").ToString)
@@ -603,8 +603,8 @@ Partial Public Class ProjectHistory
         Next
 
         'add the combined table
-        _dsVendorBillsAndPruchaseOrder.Tables.Remove("PurchaseOrder")
-        _dsVendorBillsAndPruchaseOrder.Tables.Add(pt)
+        _dsVendorBillsAndPurchaseOrder.Tables.Remove("PurchaseOrder")
+        _dsVendorBillsAndPurchaseOrder.Tables.Add(pt)
 
         'Get the Vendor Bill Information from the Time Enetry Table
         ls_sql = "SELECT "
@@ -686,7 +686,7 @@ Partial Public Class ProjectHistory
             ldt_VendorBills.Rows.Add(ldr_VendorBill)
         Next
         'Add the new VendorBill string into the dataset
-        _dsVendorBillsAndPruchaseOrder.Tables.Add(ldt_VendorBills)
+        _dsVendorBillsAndPurchaseOrder.Tables.Add(ldt_VendorBills)
 
     End Sub
 

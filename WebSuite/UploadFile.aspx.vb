@@ -15,19 +15,19 @@ Partial Class FileAttach_UploadFile
 
         End If
     End Sub
-    Private Sub fp_UpdateHasLinkedFiles(ByVal pTablename As String, ByVal pFiedname As String, ByVal pDataType As String)
+    Private Sub fp_UpdateHasLinkedFiles(ByVal pTablename As String, ByVal pFieldname As String, ByVal pDataType As String)
         Dim lstrSQL As String = ""
         Dim lRecordID As String = ViewState("LinkedRecordID").ToString.Replace("'", "''")
         If pDataType.ToUpper = "GUID" Then
             Dim lGuid As Guid
             If Not Guid.TryParse(lRecordID, lGuid) Then Exit Sub
             If UCase(Session("gs_DataProvider")) = "JET" Then
-                lstrSQL = "UPDATE " & pTablename & " SET HasLinkedFiles =-1 WHERE " & pFiedname & " = {guid {" & lRecordID & "}};"
+                lstrSQL = "UPDATE " & pTablename & " SET HasLinkedFiles =-1 WHERE " & pFieldname & " = {guid {" & lRecordID & "}};"
             Else
-                lstrSQL = "UPDATE " & pTablename & " SET HasLinkedFiles =-1 WHERE " & pFiedname & " = '{" & lRecordID & "}';"
+                lstrSQL = "UPDATE " & pTablename & " SET HasLinkedFiles =-1 WHERE " & pFieldname & " = '{" & lRecordID & "}';"
             End If
         Else
-            lstrSQL = "UPDATE " & pTablename & " SET HasLinkedFiles =-1 WHERE " & pFiedname & " = '" & lRecordID & "';"
+            lstrSQL = "UPDATE " & pTablename & " SET HasLinkedFiles =-1 WHERE " & pFieldname & " = '" & lRecordID & "';"
         End If
 
 
@@ -91,7 +91,7 @@ Partial Class FileAttach_UploadFile
                             Dim pDescription As String = "File: " & FileName
                             Dim pLastupdated As String
                             Dim SQL As String
-                            Dim SQt As String
+                            Dim SQLResult As String
                             If UCase(Session("gs_DataProvider")) = "SQL" Then
                                 pLastupdated = "'" & MakeUSDATE(Date.UtcNow, True) & "'"
                             Else
@@ -113,8 +113,8 @@ Partial Class FileAttach_UploadFile
                             SQL = SQL & gf_AppendSQLInsertString(CStr(Session("gs_UserID")), "String", pProvider)
                             SQL = SQL & ");"
                             Try
-                                SQt = gf_ExecuteQuery(Session("CnGlobal"), SQL)
-                                If SQt <> "0" Then
+                                SQLResult = gf_ExecuteQuery(Session("CnGlobal"), SQL)
+                                If SQLResult <> "0" Then
                                     ' Update linked file flag on applicable record.
                                     Select Case ViewState("EntryType")
                                         Case 1 ' Expense

@@ -508,15 +508,15 @@ Public Class mAddEditEL
     Private Sub GetProjectName()
 
         Dim strProjectIDFromddProjID As String
-        Dim iProjectID As String()
+        Dim arrProjectID As String()
 
         ' function that finds the projectid and name in the ddProjeckID
         ' cmbid format is:  <project id> <.> <project name>
         strProjectIDFromddProjID = ddProjID.SelectedItem.ToString
-        iProjectID = strProjectIDFromddProjID.Split("|")
+        arrProjectID = strProjectIDFromddProjID.Split("|")
 
         ' returns the projects name to the TextBox
-        lblProjectName.Text = iProjectID(1).Trim
+        lblProjectName.Text = arrProjectID(1).Trim
     End Sub
 
     Protected Sub cmdCancel_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdCancel.Click
@@ -542,11 +542,11 @@ Public Class mAddEditEL
         Dim dateChargeDate As DateTime
         Dim dblExpenseMarkUP As Decimal
         Dim dblExpenseReturnCharge As Decimal
-        Dim iBiljableIFfromEmployeeTable As Int16
+        Dim iBillableFromExpenseTable As Int16
 
         Dim strELMemo As String = String.Empty
         Dim strELID As String = String.Empty
-        Dim strHoursTax As String = String.Empty
+        Dim strMemoText As String = String.Empty
         Dim strEmpID As String = String.Empty
         Dim strProjID As String = String.Empty
         Dim strCost As String = String.Empty
@@ -584,16 +584,16 @@ Public Class mAddEditEL
         If Session("giELAccesBillCol") = False Then 'Saving billable value based on Billable for the selected expID, ExpID is always B in the dropdown text.
 
             Try
-                iBiljableIFfromEmployeeTable = (CShort(mdlGProc.gf_ExecuteQueryScalar("SELECT ExpBillable FROM Expense WHERE ExpID = '" & ff_QuoteSql(strExpID) & "';", _
+                iBillableFromExpenseTable = (CShort(mdlGProc.gf_ExecuteQueryScalar("SELECT ExpBillable FROM Expense WHERE ExpID = '" & ff_QuoteSql(strExpID) & "';", _
                                                                                       CType(Session("CnGlobal"), OleDb.OleDbConnection))))
             Catch ex As Exception
-                iBiljableIFfromEmployeeTable = -1
+                iBillableFromExpenseTable = -1
             End Try
-            chkBillable.Checked = iBiljableIFfromEmployeeTable
+            chkBillable.Checked = iBillableFromExpenseTable
         ElseIf chkBillable.Checked = True Then
-            iBiljableIFfromEmployeeTable = True
+            iBillableFromExpenseTable = True
         Else
-            iBiljableIFfromEmployeeTable = False
+            iBillableFromExpenseTable = False
         End If
 
 
@@ -649,16 +649,16 @@ Public Class mAddEditEL
         End If
 
         strCost = txtCost.Text.Trim
-        strHoursTax = ""
+        strMemoText = ""
         blnCheckMemo = True
         strELMemo = ""
 
-        strHoursTax = txtELMemo.Text.Trim
+        strMemoText = txtELMemo.Text.Trim
         If pIsExisting = False Then
             blnMemoUpdated = False
-            If strHoursTax <> "" Then
+            If strMemoText <> "" Then
                 blnCheckMemo = False
-                strELMemo = mdlGProc.gf_CleanString(strHoursTax)
+                strELMemo = mdlGProc.gf_CleanString(strMemoText)
             Else
                 strSQL = "SELECT Exp_Memo FROM Expense WHERE ExpID = '" & ff_QuoteSql(strExpID) & "';"
                 Dim dv_Memo As String = mdlGProc.gf_ExecuteQueryScalar(strSQL, CType(Session("cnGlobal"), OleDb.OleDbConnection))
@@ -671,10 +671,10 @@ Public Class mAddEditEL
                 End If
             End If
         Else
-            If (Session("orgMemo") & "") <> strHoursTax & "" Then blnMemoUpdated = True Else blnMemoUpdated = False
-            If strHoursTax <> "" Then
+            If (Session("orgMemo") & "") <> strMemoText & "" Then blnMemoUpdated = True Else blnMemoUpdated = False
+            If strMemoText <> "" Then
                 blnCheckMemo = False
-                strELMemo = mdlGProc.gf_CleanString(strHoursTax)
+                strELMemo = mdlGProc.gf_CleanString(strMemoText)
             Else
                 blnCheckMemo = True
                 strELMemo = ""
@@ -1212,15 +1212,15 @@ finished:
         If ddProjID.SelectedValue <> "" Then
 
             Dim strProjectIDFromlstProjList As String
-            Dim iProjectID As String()
+            Dim arrProjectID As String()
 
             ' function that finds the projectid and name in the ddProjeckID
             ' cmbid format is:  <project id> <.> <project name>
             strProjectIDFromlstProjList = ddProjID.SelectedItem.ToString
-            iProjectID = strProjectIDFromlstProjList.Split("|")
+            arrProjectID = strProjectIDFromlstProjList.Split("|")
 
 
-            obj_GetDataTable.CurrentProjectID = iProjectID(0).Trim
+            obj_GetDataTable.CurrentProjectID = arrProjectID(0).Trim
         Else
             obj_GetDataTable.CurrentProjectID = ""
 
@@ -1242,15 +1242,15 @@ finished:
         obj_GetDataTable.GetAllEmployeeData = False
         obj_GetDataTable.EmployeeManagerSecurity = Session("gi_ELAllow_RUD_EmpMNGR")
 
-        Dim dtbl_Employee As DataTable
-        dtbl_Employee = obj_GetDataTable.GetDataTable(BQENUMS.BQWS_TableName.Expenses, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.TimeCardPage, "")
+        Dim dtbl_Expense As DataTable
+        dtbl_Expense = obj_GetDataTable.GetDataTable(BQENUMS.BQWS_TableName.Expenses, BQENUMS.BQWS_Status.Active, BQENUMS.BQWS_CallingPage.TimeCardPage, "")
 
 
-        If Not dtbl_Employee Is Nothing Then
-            Dim NewRow As DataRow = dtbl_Employee.NewRow
+        If Not dtbl_Expense Is Nothing Then
+            Dim NewRow As DataRow = dtbl_Expense.NewRow
             NewRow(0) = ""
-            dtbl_Employee.Rows.InsertAt(NewRow, 0)
-            ddExpID.DataSource = dtbl_Employee
+            dtbl_Expense.Rows.InsertAt(NewRow, 0)
+            ddExpID.DataSource = dtbl_Expense
             ddExpID.DataTextField = "ID"
             ddExpID.DataValueField = "ID"
             ddExpID.DataBind()

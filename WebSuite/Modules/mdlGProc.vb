@@ -187,7 +187,7 @@ Partial Public Module mdlGProc
         Session("gs_Culture") = If(lsLanguages Is Nothing OrElse lsLanguages.Length = 0, "en-US", lsLanguages(0).Split(";"c)(0))
     End Sub
 
-    Public Function gs_InitializeGlobilization() As String
+    Public Function gs_InitializeGlobalization() As String
         Try
             Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.CreateSpecificCulture(Session("gs_Culture"))
         Catch ex As CultureNotFoundException
